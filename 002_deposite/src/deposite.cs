@@ -1,0 +1,560 @@
+using Interfaces;
+using System;
+using System.Net;
+using System.Threading;
+using Microsoft.VisualBasic;
+using Microsoft.VisualBasic.CompilerServices;
+using System.Web;
+
+namespace deposite
+{
+    public class deposite : Interfaces.Iplugin
+    {
+        private Interfaces.Ihost objHost;
+        private string mnick_dvk;
+        private string mpass_dvk;
+        private bool mocr;
+        private bool mocr_dvk;
+        private bool mocr_manual;
+        private int mocrpokus;
+        private string mpa_meno;
+        private string mpa_heslo;
+        private int mpoints_dvk;
+        private string mproxy_heslo;
+        private bool mproxy_list;
+        private string mproxy_meno;
+        private int mproxy_port;
+        private string mproxy_url;
+        private bool mproxy;
+        private string mspecial;
+        private int mtab;
+        private string murl;
+        private string mUsrAgnt;
+
+        public deposite()
+        {
+        }
+
+        public string get_supportedServers()
+        {
+            return "depositfiles.com";
+        }
+
+        public void Initialize(Interfaces.Ihost Host)
+        {
+            this.objHost = Host;
+        }
+
+        public string get_Nick_Dvk()
+        {
+            return this.mnick_dvk;
+        }
+
+        public void set_Nick_Dvk(string value)
+        {
+            this.mnick_dvk = value;
+        }
+
+        public bool get_ocr()
+        {
+            return this.mocr;
+        }
+
+        public void set_ocr(bool value)
+        {
+            this.mocr = value;
+        }
+
+        public bool get_ocr_dvk()
+        {
+            return this.mocr_dvk;
+        }
+
+        public void set_ocr_dvk(bool value)
+        {
+            this.mocr_dvk = value;
+        }
+
+        public bool get_ocr_manual()
+        {
+            return this.mocr_manual;
+        }
+
+        public void set_ocr_manual(bool value)
+        {
+            this.mocr_manual = value;
+        }
+
+        public int get_ocr_pokus()
+        {
+            return this.mocrpokus;
+        }
+
+        public void set_ocr_pokus(int value)
+        {
+            this.mocrpokus = value;
+        }
+
+        public string get_PA_heslo()
+        {
+            return this.mpa_heslo;
+        }
+
+        public void set_PA_heslo(string value)
+        {
+            this.mpa_heslo = value;
+        }
+
+        public string get_PA_meno()
+        {
+            return this.mpa_meno;
+        }
+
+        public void set_PA_meno(string value)
+        {
+            this.mpa_meno = value;
+        }
+
+        public string get_Pass_dvk()
+        {
+            return this.mpass_dvk;
+        }
+
+        public void set_Pass_dvk(string value)
+        {
+            this.mpass_dvk = value;
+        }
+
+        public int get_Points_dvk()
+        {
+            return this.mpoints_dvk;
+        }
+
+        public void set_Points_dvk(int value)
+        {
+            this.mpoints_dvk = value;
+        }
+
+        public string get_proxy_heslo()
+        {
+            return this.mproxy_heslo;
+        }
+
+        public void set_proxy_heslo(string value)
+        {
+            this.mproxy_heslo = value;
+        }
+
+        public bool get_proxy_list_use()
+        {
+            return this.mproxy_list;
+        }
+
+        public void set_proxy_list_use(bool value)
+        {
+            this.mproxy_list = value;
+        }
+
+        public string get_proxy_meno()
+        {
+            return this.mproxy_meno;
+        }
+
+        public void set_proxy_meno(string value)
+        {
+            this.mproxy_meno = value;
+        }
+
+        public int get_proxy_port()
+        {
+            return this.mproxy_port;
+        }
+
+        public void set_proxy_port(int value)
+        {
+            this.mproxy_port = value;
+        }
+
+        public string get_proxy_url()
+        {
+            return this.mproxy_url;
+        }
+
+        public void set_proxy_url(string value)
+        {
+            this.mproxy_url = value;
+        }
+
+        public bool get_proxy_use()
+        {
+            return this.mproxy;
+        }
+
+        public void set_proxy_use(bool value)
+        {
+            this.mproxy = value;
+        }
+
+        public object get_special()
+        {
+            return this.mspecial;
+        }
+
+        public void set_special(object value)
+        {
+            // Stores the value's string form, so get_special always returns a string or null. A
+            // null argument throws here.
+            this.mspecial = value.ToString();
+        }
+
+        public void set_tab(int value)
+        {
+            this.mtab = value;
+        }
+
+        public string get_url()
+        {
+            return this.murl;
+        }
+
+        public void set_url(string value)
+        {
+            this.murl = value;
+        }
+
+        public string get_UsrAgnt()
+        {
+            return this.mUsrAgnt;
+        }
+
+        public void set_UsrAgnt(string value)
+        {
+            this.mUsrAgnt = value;
+        }
+
+        private void startDownload()
+        {
+            string str;
+            int num;
+            int num1;
+            string str1;
+            WebClient webClient = new WebClient();
+            str = "";
+            try
+            {
+                // The client built at declaration is disposed and replaced inside the try. The
+                // finally always disposes whichever instance is current at exit.
+                webClient.Dispose();
+                webClient = new WebClient();
+                webClient.Headers.Set(HttpRequestHeader.UserAgent, this.mUsrAgnt);
+                webClient.Headers.Set(HttpRequestHeader.Accept, "*/*");
+                webClient.Headers.Set(HttpRequestHeader.AcceptLanguage, "en");
+                WebProxy webProxy = new WebProxy();
+                if (this.mproxy_list)
+                {
+                    // A proxy-list entry is either "host:port" or "user:pass@host:port". The "@"
+                    // form splits once on "@" and then on ":" in each part. A password or host
+                    // containing ":" or "@" would split wrongly, and a missing port makes the
+                    // index or the integer conversion throw.
+                    str1 = Conversions.ToString(this.objHost.get_value(4, this.mtab));
+                    string[] strArrays2;
+                    if (str1.Contains("@"))
+                    {
+                        string[] strArrays = str1.Split(new char[] { '@' });
+                        string str2 = strArrays[0];
+                        char[] chrArray = new char[1];
+                        chrArray[0] = ':';
+                        string[] strArrays1 = str2.Split(chrArray);
+                        string str3 = strArrays[1];
+                        char[] chrArray1 = new char[1];
+                        chrArray1[0] = ':';
+                        strArrays2 = str3.Split(chrArray1);
+                        webProxy = new WebProxy(strArrays2[0], Conversions.ToInteger(strArrays2[1]))
+                        {
+                            Credentials = new NetworkCredential(strArrays1[0], strArrays1[1])
+                        };
+                    }
+                    else
+                    {
+                        strArrays2 = str1.Split(new char[] { ':' });
+                        webProxy = new WebProxy(strArrays2[0], Conversions.ToInteger(strArrays2[1]))
+                        {
+                            UseDefaultCredentials = true
+                        };
+                    }
+                    this.objHost.send_text_to_listbox(string.Concat("proxy: ", strArrays2[0], " : ", strArrays2[1]), -1, this.mtab);
+                }
+                else if (this.mproxy)
+                {
+                    webProxy = new WebProxy(this.mproxy_url, this.mproxy_port);
+                    // An empty proxy user name means the default credentials are used. Otherwise
+                    // the set user name and password are sent.
+                    if (Operators.CompareString(this.mproxy_meno, "", false) == 0)
+                    {
+                        webProxy.UseDefaultCredentials = true;
+                    }
+                    else
+                    {
+                        webProxy.Credentials = new NetworkCredential(this.mproxy_meno, this.mproxy_heslo);
+                    }
+                    this.objHost.send_text_to_listbox(string.Concat("proxy: ", this.mproxy_url, " : ", Conversions.ToString(this.mproxy_port)), -1, this.mtab);
+                }
+                webClient.Proxy = webProxy;
+                this.objHost.send_text_to_listbox(this.murl, 44, this.mtab);
+                string str4 = webClient.DownloadString(this.get_url());
+                try
+                {
+                    // GetValues returns null when no Set-Cookie header was sent. values.Length
+                    // then throws, and the catch sets the cookie string to null. A null Cookie
+                    // header and null cookies are then passed on.
+                    string[] values = webClient.ResponseHeaders.GetValues("Set-Cookie");
+                    int num2 = 0;
+                    int length = (int)values.Length - 1;
+                    for (int i = num2; i <= length; i = checked(i + 1))
+                    {
+                        // Keeps each Set-Cookie value up to its first ";" plus one more character,
+                        // which is normally the space. For example, "a=1; path=/" becomes "a=1; ",
+                        // so the joined values form a "k=v; k=v; " cookie string. A value with no
+                        // ";" gives IndexOf -1, so Remove(1) keeps only its first character.
+                        str = string.Concat(str, values[i].Remove(checked(checked(values[i].IndexOf(";", StringComparison.CurrentCulture) + 1) + 1)));
+                    }
+                }
+                catch (Exception exception)
+                {
+                    ProjectData.SetProjectError(exception);
+                    Exception exception1 = exception;
+                    str = null;
+                    ProjectData.ClearProjectError();
+                }
+                // Cookies from the first page are attached before any later request, because the
+                // form POST below must run in the same session.
+                webClient.Headers.Set(HttpRequestHeader.Cookie, str);
+                // The page checks run in a fixed order: removed file, busy slots, download limit,
+                // same IP already downloading, then the normal free path. Only the first match
+                // acts. The first two checks compare in lower case, and the limit and IP checks
+                // compare case-sensitively.
+                if (str4.ToLower().Contains("such file does not exist or it has been removed"))
+                {
+                    this.objHost.send_text_to_toolstrip("", 136, this.mtab);
+                    this.objHost.set_linkToRed(this.mtab, 0);
+                    this.objHost.Next_Link(this.mtab);
+                }
+                else if (str4.ToLower().Contains("we are sorry, but all downloading slots for your country are busy."))
+                {
+                    this.objHost.send_text_to_listbox("We are sorry, but all downloading slots for your country are busy.", -1, this.mtab);
+                    this.objHost.reload(this.mtab, 0);
+                }
+                else if (str4.Contains("Attention! You used up your limit for file downloading!"))
+                {
+                    num = str4.IndexOf("Attention! You used up your limit for file downloading!", StringComparison.CurrentCulture);
+                    // Skips past "try in" and then 6 more characters, so the wait value is read
+                    // from just after the matched text. If "try in" is absent, IndexOf gives -1
+                    // and parsing starts 6 characters into the page.
+                    num = checked(checked(str4.IndexOf("try in", num, StringComparison.CurrentCulture) + 1) + 6);
+                    num1 = str4.IndexOf("minute", num, StringComparison.CurrentCulture);
+                    if (num1 != -1)
+                    {
+                        // Minute form: the text between "try in" and "minute" is parsed as a plain
+                        // integer, for example "try in 45 minutes" gives 45.
+                        num1 = Conversions.ToInteger(str4.Substring(num, checked(num1 - num)).Trim());
+                    }
+                    else
+                    {
+                        num1 = str4.IndexOf("hour", num, StringComparison.CurrentCulture);
+                        string str5 = str4.Substring(num, checked(num1 - num)).Trim();
+                        char[] chrArray2 = new char[1];
+                        chrArray2[0] = ':';
+                        string[] strArrays4 = str5.Split(chrArray2);
+                        // Hour form: the text is read as "h:mm" and turned into minutes, for
+                        // example "1:30 hour" gives 1*60+30 = 90. This code never checks that
+                        // "hour" was found.
+                        num1 = checked(Conversions.ToInteger(strArrays4[0]) * 60 + Conversions.ToInteger(strArrays4[1]));
+                    }
+                    this.objHost.send_text_to_listbox(string.Concat(Conversions.ToString(num1), " min"), 65, this.mtab);
+                    this.objHost.reconect(num1, this.mtab);
+                }
+                else if (!str4.Contains("Your IP is already downloading a file from our system."))
+                {
+                    num = str4.IndexOf("FREE downloading", StringComparison.CurrentCulture);
+                    string str6 = "";
+                    do
+                    {
+                        // Walks backwards one character at a time from the "FREE downloading"
+                        // marker until the six characters at the position read "action", which
+                        // finds the form attribute just before it. If "FREE downloading" is
+                        // missing, IndexOf gives -1 and Substring throws, which the outer catch
+                        // reports as a plugin error.
+                        str6 = str4.Substring(num, 6);
+                        num = checked(num - 1);
+                    }
+                    while (Operators.CompareString(str6, "action", false) != 0);
+                    // The form target is the text between the first pair of double quotes after
+                    // "action". It is a relative path, so the fixed host prefix is added on the
+                    // next line.
+                    num = checked(str4.IndexOf("\"", num, StringComparison.CurrentCulture) + 1);
+                    num1 = str4.IndexOf("\"", num, StringComparison.CurrentCulture);
+                    str1 = string.Concat("http://depositfiles.com", str4.Substring(num, checked(num1 - num)));
+                    webClient.Headers.Set(HttpRequestHeader.ContentType, "application/x-www-form-urlencoded");
+                    // Posting "gateway_result=1" as a url-encoded form returns the waiting page.
+                    // The Cookie header set above is still on this client, so the POST carries the
+                    // session cookies.
+                    str4 = webClient.UploadString(str1, "gateway_result=1");
+                    num = str4.ToLower().IndexOf("download_waiter_remain", StringComparison.CurrentCulture);
+                    num = checked(str4.ToLower().IndexOf(">", num, StringComparison.CurrentCulture) + 1);
+                    num1 = str4.ToLower().IndexOf("<", num);
+                    // The number between the ">" after "download_waiter_remain" and the next "<"
+                    // is parsed and then left unused. Its only role is to place num1, which the
+                    // search for the "http" link below starts from. If the text is not a plain
+                    // integer, ToInteger throws and the whole attempt fails.
+                    int num2 = Conversions.ToInteger(str4.Substring(num, checked(num1 - num)).Trim());
+                    num = str4.IndexOf("http", num1, StringComparison.CurrentCulture);
+                    num1 = str4.ToLower().IndexOf("\"", num);
+                    str1 = str4.Substring(num, checked(num1 - num));
+                    // The link is HTML-decoded only to build the Uri and take its last path
+                    // segment as the file name. The raw str1, still HTML-encoded, is what goes to
+                    // set_directLink.
+                    Uri uri = new Uri(HttpUtility.HtmlDecode(str1));
+                    string str7 = Uri.UnescapeDataString(uri.Segments[checked((int)uri.Segments.Length - 1)]);
+                    this.objHost.set_Filename(str7, this.mtab);
+                    this.objHost.set_cookies(str, this.mtab);
+                    this.objHost.set_directLink(str1, "GET", this.mtab);
+                    this.objHost.start_download_directLink(2, this.mtab);
+                }
+                else
+                {
+                    this.objHost.send_text_to_toolstrip("", 47, this.mtab);
+                    if (this.mproxy_list)
+                    {
+                        this.objHost.changeProxylist(this.mtab);
+                    }
+                    this.objHost.reload(this.mtab, 0);
+                }
+            }
+            catch (ThreadAbortException threadAbortException1)
+            {
+                ProjectData.SetProjectError(threadAbortException1);
+                ThreadAbortException threadAbortException = threadAbortException1;
+                ProjectData.ClearProjectError();
+            }
+            catch (Exception exception3)
+            {
+                ProjectData.SetProjectError(exception3);
+                Exception exception2 = exception3;
+                this.objHost.send_text_to_toolstrip("", 64, this.mtab);
+                this.objHost.send_text_to_listbox(exception2.Message.ToString(), -1, this.mtab);
+                // The inner exception message is also logged, because WebClient often wraps the
+                // actual network cause.
+                if (exception2.InnerException != null)
+                {
+                    this.objHost.send_text_to_listbox(exception2.InnerException.Message.ToString(), -1, this.mtab);
+                }
+                this.objHost.errorInPlugin(this.mtab);
+                ProjectData.ClearProjectError();
+            }
+            finally
+            {
+                webClient.Dispose();
+            }
+        }
+
+        /// <summary>
+        /// 0 starts the download, 2 fetches the name and size, and any other value, including 1,
+        /// does nothing.
+        /// </summary>
+        public void run_plugin(int plugin)
+        {
+            switch (plugin)
+            {
+                case 0:
+                    {
+                        this.startDownload();
+                        break;
+                    }
+                case 1:
+                    {
+                        break;
+                    }
+                case 2:
+                    {
+                        this.getinfo();
+                        break;
+                    }
+                default:
+                    {
+                        break;
+                    }
+            }
+        }
+
+        private void getinfo()
+        {
+            WebClient webClient = new WebClient();
+            // Short pause before the info request. Any failure while fetching info is swallowed
+            // silently, so name and size stay unset.
+            Thread.Sleep(50);
+            try
+            {
+                webClient.Headers.Set(HttpRequestHeader.UserAgent, this.mUsrAgnt);
+                webClient.Headers.Set(HttpRequestHeader.Accept, "*/*");
+                webClient.Headers.Set(HttpRequestHeader.AcceptLanguage, "en-us;q=0.5,en;q=0.3");
+                // Rebuilds the page address from the last "/" of the stored URL onward under the
+                // fixed "/en/files" path, so the English page is parsed. A URL with no "/" makes
+                // Substring(-1) throw, and that error is swallowed.
+                string str = webClient.DownloadString(string.Concat("http://depositfiles.com/en/files", this.murl.Substring(this.murl.LastIndexOf("/", StringComparison.CurrentCulture))));
+                int num = str.IndexOf("File name:", StringComparison.CurrentCulture);
+                // The file name is the first double-quoted value after "File name:". The size is
+                // the text between the next ">" and "<" after "File size:".
+                num = checked(str.IndexOf("\"", num, StringComparison.CurrentCulture) + 1);
+                int num1 = str.IndexOf("\"", num, StringComparison.CurrentCulture);
+                string str1 = str.Substring(num, checked(num1 - num));
+                str1 = Uri.UnescapeDataString(HttpUtility.HtmlDecode(str1)).Trim();
+                this.objHost.set_Filename(str1, this.mtab);
+                num = str.IndexOf("File size:", StringComparison.CurrentCulture);
+                num = checked(str.IndexOf(">", num, StringComparison.CurrentCulture) + 1);
+                num1 = str.IndexOf("<", num, StringComparison.CurrentCulture);
+                string str2 = str.Substring(num, checked(num1 - num)).Trim();
+                str2 = HttpUtility.HtmlDecode(str2);
+                this.objHost.set_velkostSubora(str2, this.mtab);
+            }
+            catch (Exception exception)
+            {
+                ProjectData.SetProjectError(exception);
+                Exception exception1 = exception;
+                ProjectData.ClearProjectError();
+            }
+            finally
+            {
+                webClient.Dispose();
+            }
+        }
+
+        /// <summary>
+        /// Handles error text returned when the direct link fails. It returns true when the message
+        /// is recognised and handled here, and false for anything else or for a non-string
+        /// argument.
+        /// </summary>
+        public bool FailedDwnlLink(object o)
+        {
+            if (o is string)
+            {
+                string str = o.ToString();
+                if (str.ToLower().Contains("sorry, the free service is at full capacity"))
+                {
+                    this.objHost.send_text_to_toolstrip("sorry, the free service is at full capacity", -1, this.mtab);
+                    this.objHost.reload(this.mtab, 0);
+                    return true;
+                }
+                if (str.ToLower().Contains("you are already downloading a file!"))
+                {
+                    this.objHost.send_text_to_toolstrip("You are already downloading a file!", -1, this.mtab);
+                    if (this.mproxy_list)
+                    {
+                        this.objHost.changeProxylist(this.mtab);
+                    }
+                    return true;
+                }
+            }
+            return false;
+        }
+    }
+}
