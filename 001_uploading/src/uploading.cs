@@ -4,7 +4,7 @@ using System;
 
 namespace uploading
 {
-	public class uploading : Interfaces.Iplugin
+	public partial class uploading : Interfaces.Iplugin
 	{
 		
 			public string get_supportedServers()

@@ -8,7 +8,7 @@ using System.Web;
 
 namespace deposite
 {
-    public class deposite : Interfaces.Iplugin
+    public partial class deposite : Interfaces.Iplugin
     {
         private Interfaces.Ihost objHost;
         private string mnick_dvk;

@@ -251,7 +251,7 @@ Public Class dataup
         If mproxy_list Then
             ' The host-supplied list entry is either "host:port" or "user:pw@host:port". The user
             ' part is split at the first colon and the host part at its colon.
-            Dim ppomoc = CType(objHost.value(4, mtab), String)
+            Dim ppomoc = CType(objHost.get_value(4, mtab), String)
             Dim ip_port() As String
 
             If ppomoc.Contains("@") Then

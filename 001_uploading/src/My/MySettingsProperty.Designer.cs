@@ -6,7 +6,7 @@ namespace uploading.My
     internal sealed class MySettingsProperty
     {
         [global::System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")]
-        internal static uploading.My.MySettings Settings
+        internal static global::uploading.My.MySettings Settings
         {
             get
             {

@@ -1,0 +1,1 @@
+' Tests of the Visual Basic parts; each job's test is added with its issue.
