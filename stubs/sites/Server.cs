@@ -1,0 +1,234 @@
+// Stand-in for the file-hosting sites, which can't be reached from here. One small server on
+// 127.0.0.1 that is both the sites' origin and an HTTP proxy: it serves each site's pages from its
+// own state (a catalogue of files, accounts, per-address waits and limits) and the files themselves.
+// Each listening port counts as one client address.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading;
+
+namespace Sites
+{
+    public class FileEntry
+    {
+        public string Site, Id, Name;
+        public int Size;
+
+        /// <summary>The file's bytes, made from its size.</summary>
+        public byte[] Content()
+        {
+            var data = new byte[Size];
+            for (int i = 0; i < Size; i++) data[i] = (byte)(i * 7 % 251);
+            return data;
+        }
+    }
+
+    public class Account
+    {
+        public string Site, Name, Password;
+        public double Credit;
+    }
+
+    public class Request
+    {
+        public int Port;
+        public string Method, Site, Path, Body = "";
+        public Dictionary<string, string> Headers = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+        public Dictionary<string, string> Form = new Dictionary<string, string>();
+        public Dictionary<string, string> Cookies = new Dictionary<string, string>();
+
+        public string Segment(int index)
+        {
+            var parts = Path.Split('?')[0].Split(new[] { '/' }, StringSplitOptions.RemoveEmptyEntries);
+            return index < parts.Length ? Uri.UnescapeDataString(parts[index]) : "";
+        }
+    }
+
+    public class Response
+    {
+        public int Status = 200;
+        public string Type = "text/html; charset=utf-8";
+        public byte[] Body = new byte[0];
+        public List<string> Headers = new List<string>();
+
+        public static Response Page(string html, Encoding encoding = null) =>
+            new Response { Body = (encoding ?? Encoding.UTF8).GetBytes(html), Type = "text/html; charset=" + (encoding ?? Encoding.UTF8).WebName };
+
+        public static Response File(FileEntry file) =>
+            new Response { Body = file.Content(), Type = "application/octet-stream" };
+    }
+
+    public partial class Server
+    {
+        public List<FileEntry> Files = new List<FileEntry>();
+        public List<Account> Accounts = new List<Account>();
+        /// <summary>Seconds of every wait the sites impose.</summary>
+        public int Wait = 2;
+        /// <summary>Port to "user:password" that the port asks for as a proxy.</summary>
+        public Dictionary<int, string> Auth = new Dictionary<int, string>();
+        /// <summary>"port method url" of every request served.</summary>
+        public List<string> Seen = new List<string>();
+        public List<int> Ports = new List<int>();
+        readonly List<TcpListener> listeners = new List<TcpListener>();
+
+        public void Load(string path)
+        {
+            foreach (var line in System.IO.File.ReadAllLines(path))
+            {
+                var f = line.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
+                if (f.Length == 5 && f[0] == "file")
+                    Files.Add(new FileEntry { Site = f[1], Id = f[2], Name = f[3], Size = int.Parse(f[4]) });
+                else if (f.Length == 5 && f[0] == "account")
+                    Accounts.Add(new Account { Site = f[1], Name = f[2], Password = f[3], Credit = double.Parse(f[4]) });
+            }
+        }
+
+        public FileEntry Find(string site, string id) => Files.FirstOrDefault(f => f.Site == site && f.Id == id);
+
+        /// <summary>Listens on each port (0 picks a free one); the ports taken are in Ports.</summary>
+        public void Start(params int[] ports)
+        {
+            foreach (var wanted in ports)
+            {
+                var listener = new TcpListener(IPAddress.Loopback, wanted);
+                listener.Start();
+                int port = ((IPEndPoint)listener.LocalEndpoint).Port;
+                Ports.Add(port);
+                listeners.Add(listener);
+                new Thread(() => Accept(listener, port)) { IsBackground = true }.Start();
+            }
+        }
+
+        public void Stop() => listeners.ForEach(l => l.Stop());
+
+        void Accept(TcpListener listener, int port)
+        {
+            try
+            {
+                while (true)
+                {
+                    var client = listener.AcceptTcpClient();
+                    ThreadPool.QueueUserWorkItem(_ => Handle(client, port));
+                }
+            }
+            catch (SocketException) { }
+            catch (ObjectDisposedException) { }
+        }
+
+        void Handle(TcpClient client, int port)
+        {
+            using (client)
+            using (Stream stream = client.GetStream())
+            {
+                try
+                {
+                    var request = Read(stream, port);
+                    if (request == null) return;
+                    Response response;
+                    if (Auth.ContainsKey(port) && !Authorized(request, Auth[port]))
+                        response = new Response { Status = 407, Headers = { "Proxy-Authenticate: Basic realm=\"sites\"" } };
+                    else
+                    {
+                        lock (Seen) Seen.Add(port + " " + request.Method + " http://" + request.Site + request.Path);
+                        response = Serve(request);
+                    }
+                    Write(stream, response);
+                }
+                catch (IOException) { }
+            }
+        }
+
+        static bool Authorized(Request request, string userAndPassword)
+        {
+            request.Headers.TryGetValue("Proxy-Authorization", out var given);
+            return given == "Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes(userAndPassword));
+        }
+
+        static string ReadLine(Stream stream)
+        {
+            var bytes = new List<byte>();
+            int b;
+            while ((b = stream.ReadByte()) >= 0 && b != '\n') if (b != '\r') bytes.Add((byte)b);
+            return b < 0 && bytes.Count == 0 ? null : Encoding.UTF8.GetString(bytes.ToArray());
+        }
+
+        static Request Read(Stream stream, int port)
+        {
+            var first = ReadLine(stream);
+            if (string.IsNullOrEmpty(first)) return null;
+            var parts = first.Split(' ');
+            var request = new Request { Port = port, Method = parts[0], Path = parts[1] };
+            string line;
+            while (!string.IsNullOrEmpty(line = ReadLine(stream)))
+            {
+                int colon = line.IndexOf(':');
+                request.Headers[line.Substring(0, colon).Trim()] = line.Substring(colon + 1).Trim();
+            }
+            if (request.Path.StartsWith("http"))
+            {
+                var uri = new Uri(request.Path);
+                request.Site = uri.Host;
+                request.Path = uri.PathAndQuery;
+            }
+            else request.Site = request.Headers["Host"].Split(':')[0];
+            request.Site = request.Site.ToLower();
+            if (request.Site.StartsWith("www.")) request.Site = request.Site.Substring(4);
+            if (request.Headers.TryGetValue("Content-Length", out var length))
+            {
+                var body = new byte[int.Parse(length)];
+                for (int read = 0; read < body.Length;) read += stream.Read(body, read, body.Length - read);
+                request.Body = Encoding.UTF8.GetString(body);
+            }
+            foreach (var pair in request.Body.Split('&').Where(p => p.Contains("=")))
+                request.Form[pair.Substring(0, pair.IndexOf('='))] = Uri.UnescapeDataString(pair.Substring(pair.IndexOf('=') + 1).Replace('+', ' '));
+            if (request.Headers.TryGetValue("Cookie", out var cookies))
+                foreach (var pair in cookies.Split(';').Where(p => p.Contains("=")))
+                    request.Cookies[pair.Substring(0, pair.IndexOf('=')).Trim()] = pair.Substring(pair.IndexOf('=') + 1).Trim();
+            return request;
+        }
+
+        static void Write(Stream stream, Response response)
+        {
+            var head = new StringBuilder($"HTTP/1.1 {response.Status} {(HttpStatusCode)response.Status}\r\n");
+            head.Append($"Content-Type: {response.Type}\r\nContent-Length: {response.Body.Length}\r\nConnection: close\r\n");
+            response.Headers.ForEach(h => head.Append(h + "\r\n"));
+            var bytes = Encoding.ASCII.GetBytes(head.Append("\r\n").ToString());
+            stream.Write(bytes, 0, bytes.Length);
+            stream.Write(response.Body, 0, response.Body.Length);
+        }
+
+        Response Serve(Request r)
+        {
+            switch (r.Site)
+            {
+                case "dataup.de": return Dataup(r);
+                default: return new Response { Status = 404, Body = Encoding.UTF8.GetBytes("no such site") };
+            }
+        }
+
+        static Response Error(string text) => Response.Page("<html><body><p>" + text + "</p></body></html>");
+
+        public static int Main(string[] args)
+        {
+            var server = new Server();
+            var catalogue = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "catalogue.txt");
+            var ports = new List<int>();
+            for (int i = 0; i + 1 < args.Length; i += 2)
+            {
+                if (args[i] == "-ports") ports.AddRange(args[i + 1].Split(',').Select(int.Parse));
+                else if (args[i] == "-auth") server.Auth[int.Parse(args[i + 1].Split('=')[0])] = args[i + 1].Substring(args[i + 1].IndexOf('=') + 1);
+                else if (args[i] == "-catalogue") catalogue = args[i + 1];
+                else if (args[i] == "-wait") server.Wait = int.Parse(args[i + 1]);
+            }
+            server.Load(catalogue);
+            server.Start(ports.Count > 0 ? ports.ToArray() : new[] { 8080 });
+            Console.WriteLine("sites listening on 127.0.0.1:" + string.Join(",", server.Ports));
+            Thread.Sleep(Timeout.Infinite);
+            return 0;
+        }
+    }
+}

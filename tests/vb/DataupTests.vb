@@ -1,0 +1,39 @@
+Imports System.IO
+Imports Xunit
+
+Public Class DataupTests
+    <Fact>
+    Public Sub DownloadSavesTheFileThroughTheFixedProxy()
+        Dim server = StartServer()
+        Dim host = NewHost(server)
+        host.Proxy = "joe:secret@127.0.0.1:" & server.Ports(1)
+        Assert.True(host.Run("http://dataup.de/12345/file.zip"))
+        Assert.Equal("file.zip", Path.GetFileName(host.SavedFile))
+        Assert.Equal(server.Find("dataup.de", "12345").Content(), File.ReadAllBytes(host.SavedFile))
+        Assert.True(AllOn(server, server.Ports(1)))
+        server.Stop()
+    End Sub
+
+    <Fact>
+    Public Sub DeadLinkIsMarkedRedAndSkipped()
+        Dim server = StartServer()
+        Dim host = NewHost(server)
+        Assert.False(host.Run("http://dataup.de/999/none.zip"))
+        Assert.Contains("set_linkToRed 0", host.Calls)
+        Assert.Equal("Next_Link", host.Calls.Last())
+        server.Stop()
+    End Sub
+
+    <Fact>
+    Public Sub ProxyListEntriesOfBothFormsCarryTheRequests()
+        Dim server = StartServer()
+        Dim host = NewHost(server)
+        host.ProxyList.AddRange({"joe:secret@127.0.0.1:" & server.Ports(1), "127.0.0.1:" & server.Ports(0)})
+        Assert.True(host.Run("http://dataup.de/12345/file.zip"))
+        Assert.True(AllOn(server, server.Ports(1)))
+        server.Seen.Clear()
+        Assert.True(host.Run("http://dataup.de/12345/file.zip"))
+        Assert.True(AllOn(server, server.Ports(0)))
+        server.Stop()
+    End Sub
+End Class

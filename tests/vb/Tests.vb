@@ -1,1 +1,0 @@
-' Tests of the Visual Basic parts; each job's test is added with its issue.
