@@ -336,9 +336,7 @@ namespace uploading
 							});
 							webProxy = new global::System.Net.WebProxy(array4[0], Conversions.ToInteger(array4[1]));
 							webProxy.Credentials = new global::System.Net.NetworkCredential(array3[0], array3[1]);
-							// After this assignment the listbox line below shows array3's first
-							// two parts, not the host and port.
-							array2 = array3;
+							array2 = array4;
 						}
 						else
 						{

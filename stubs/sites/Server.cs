@@ -87,6 +87,35 @@ namespace Sites
             }
         }
 
+        readonly HashSet<string> sessions = new HashSet<string>();
+        readonly Dictionary<string, DateTime> readyAt = new Dictionary<string, DateTime>();
+
+        /// <summary>A new session token, remembered until the server stops.</summary>
+        internal string NewSession()
+        {
+            var token = Guid.NewGuid().ToString("N");
+            lock (sessions) sessions.Add(token);
+            return token;
+        }
+
+        internal bool HasSession(Request r, string cookie)
+        {
+            lock (sessions) return r.Cookies.TryGetValue(cookie, out var token) && sessions.Contains(token);
+        }
+
+        /// <summary>Starts a wait of the given seconds for this address and key.</summary>
+        internal void StartWait(Request r, string key, int seconds)
+        {
+            lock (readyAt) readyAt[r.Port + " " + key] = DateTime.Now.AddSeconds(seconds);
+        }
+
+        /// <summary>Seconds still to wait for this address and key (0 when none is running).</summary>
+        internal int Remaining(Request r, string key)
+        {
+            lock (readyAt)
+                return readyAt.TryGetValue(r.Port + " " + key, out var at) ? Math.Max(0, (int)Math.Ceiling((at - DateTime.Now).TotalSeconds)) : 0;
+        }
+
         public FileEntry Find(string site, string id) => Files.FirstOrDefault(f => f.Site == site && f.Id == id);
 
         /// <summary>Listens on each port (0 picks a free one); the ports taken are in Ports.</summary>
@@ -128,17 +157,21 @@ namespace Sites
                 {
                     var request = Read(stream, port);
                     if (request == null) return;
-                    Response response;
                     if (Auth.ContainsKey(port) && !Authorized(request, Auth[port]))
-                        response = new Response { Status = 407, Headers = { "Proxy-Authenticate: Basic realm=\"sites\"" } };
-                    else
                     {
-                        lock (Seen) Seen.Add(port + " " + request.Method + " http://" + request.Site + request.Path);
-                        response = Serve(request);
+                        // Answered before any body is sent; the client's side is read to its end
+                        // so that closing does not reset the connection under its reply.
+                        Write(stream, new Response { Status = 407, Headers = { "Proxy-Authenticate: Basic realm=\"sites\"" } });
+                        client.Client.Shutdown(SocketShutdown.Send);
+                        client.ReceiveTimeout = 5000;
+                        while (stream.ReadByte() >= 0) { }
+                        return;
                     }
-                    Write(stream, response);
+                    ReadBody(stream, request);
+                    lock (Seen) Seen.Add(port + " " + request.Method + " http://" + request.Site + request.Path);
+                    Write(stream, Serve(request));
                 }
-                catch (IOException) { }
+                catch (Exception e) when (e is IOException || e is SocketException) { }
             }
         }
 
@@ -177,6 +210,13 @@ namespace Sites
             else request.Site = request.Headers["Host"].Split(':')[0];
             request.Site = request.Site.ToLower();
             if (request.Site.StartsWith("www.")) request.Site = request.Site.Substring(4);
+            return request;
+        }
+
+        static void ReadBody(Stream stream, Request request)
+        {
+            if (request.Headers.TryGetValue("Expect", out var expect) && expect == "100-continue")
+                stream.Write(Encoding.ASCII.GetBytes("HTTP/1.1 100 Continue\r\n\r\n"), 0, 25);
             if (request.Headers.TryGetValue("Content-Length", out var length))
             {
                 var body = new byte[int.Parse(length)];
@@ -188,7 +228,6 @@ namespace Sites
             if (request.Headers.TryGetValue("Cookie", out var cookies))
                 foreach (var pair in cookies.Split(';').Where(p => p.Contains("=")))
                     request.Cookies[pair.Substring(0, pair.IndexOf('=')).Trim()] = pair.Substring(pair.IndexOf('=') + 1).Trim();
-            return request;
         }
 
         static void Write(Stream stream, Response response)
@@ -206,6 +245,7 @@ namespace Sites
             switch (r.Site)
             {
                 case "dataup.de": return Dataup(r);
+                case "uploading.com": return Uploading(r);
                 default: return new Response { Status = 404, Body = Encoding.UTF8.GetBytes("no such site") };
             }
         }
