@@ -54,6 +54,8 @@ namespace Sites
         public string Type = "text/html; charset=utf-8";
         public byte[] Body = new byte[0];
         public List<string> Headers = new List<string>();
+        /// <summary>"port site" of a free transfer, which counts as running while it is sent.</summary>
+        public string Transfer;
 
         public static Response Page(string html, Encoding encoding = null) =>
             new Response { Body = (encoding ?? Encoding.UTF8).GetBytes(html), Type = "text/html; charset=" + (encoding ?? Encoding.UTF8).WebName };
@@ -73,6 +75,14 @@ namespace Sites
         /// <summary>"port method url" of every request served.</summary>
         public List<string> Seen = new List<string>();
         public List<int> Ports = new List<int>();
+        /// <summary>Bytes a second of each free transfer (0: no limit).</summary>
+        public int Speed;
+        /// <summary>Free transfers a site runs at once.</summary>
+        public int FreeSlots = 10;
+        /// <summary>Free downloads an address may start on a site within LimitMinutes.</summary>
+        public int FreeLimit = 10, LimitMinutes = 60;
+        /// <summary>Free downloads the sites can still serve.</summary>
+        public int Capacity = 1000;
         readonly List<TcpListener> listeners = new List<TcpListener>();
 
         public void Load(string path)
@@ -98,9 +108,43 @@ namespace Sites
             return token;
         }
 
-        internal bool HasSession(Request r, string cookie)
+        internal bool HasSession(Request r, string cookie) => r.Cookies.TryGetValue(cookie, out var token) && IsSession(token);
+
+        internal bool IsSession(string token)
         {
-            lock (sessions) return r.Cookies.TryGetValue(cookie, out var token) && sessions.Contains(token);
+            lock (sessions) return sessions.Contains(token);
+        }
+
+        readonly List<string> running = new List<string>();
+        readonly List<KeyValuePair<string, DateTime>> started = new List<KeyValuePair<string, DateTime>>();
+
+        /// <summary>Free transfers running on the site, from one port or (0) from all.</summary>
+        public int Running(string site, int port = 0)
+        {
+            lock (running) return running.Count(t => port == 0 ? t.EndsWith(" " + site) : t == port + " " + site);
+        }
+
+        /// <summary>Minutes until this address may start another free download on the site (0: now).</summary>
+        internal int LimitLeft(Request r)
+        {
+            lock (started)
+            {
+                var mine = started.Where(s => s.Key == r.Port + " " + r.Site && s.Value > DateTime.Now.AddMinutes(-LimitMinutes)).ToList();
+                return mine.Count < FreeLimit ? 0 : (int)Math.Ceiling((mine[0].Value.AddMinutes(LimitMinutes) - DateTime.Now).TotalMinutes);
+            }
+        }
+
+        /// <summary>The file as a free download: counted against the address's limit and the capacity.</summary>
+        internal Response FreeFile(Request r, FileEntry file)
+        {
+            lock (started)
+            {
+                started.Add(new KeyValuePair<string, DateTime>(r.Port + " " + r.Site, DateTime.Now));
+                Capacity--;
+            }
+            var response = Response.File(file);
+            response.Transfer = r.Port + " " + r.Site;
+            return response;
         }
 
         /// <summary>Starts a wait of the given seconds for this address and key.</summary>
@@ -169,7 +213,10 @@ namespace Sites
                     }
                     ReadBody(stream, request);
                     lock (Seen) Seen.Add(port + " " + request.Method + " http://" + request.Site + request.Path);
-                    Write(stream, Serve(request));
+                    var response = Serve(request);
+                    if (response.Transfer != null) lock (running) running.Add(response.Transfer);
+                    try { Write(stream, response, Speed); }
+                    finally { if (response.Transfer != null) lock (running) running.Remove(response.Transfer); }
                 }
                 catch (Exception e) when (e is IOException || e is SocketException) { }
             }
@@ -230,14 +277,19 @@ namespace Sites
                     request.Cookies[pair.Substring(0, pair.IndexOf('=')).Trim()] = pair.Substring(pair.IndexOf('=') + 1).Trim();
         }
 
-        static void Write(Stream stream, Response response)
+        static void Write(Stream stream, Response response, int speed = 0)
         {
             var head = new StringBuilder($"HTTP/1.1 {response.Status} {(HttpStatusCode)response.Status}\r\n");
             head.Append($"Content-Type: {response.Type}\r\nContent-Length: {response.Body.Length}\r\nConnection: close\r\n");
             response.Headers.ForEach(h => head.Append(h + "\r\n"));
             var bytes = Encoding.ASCII.GetBytes(head.Append("\r\n").ToString());
             stream.Write(bytes, 0, bytes.Length);
-            stream.Write(response.Body, 0, response.Body.Length);
+            int chunk = speed > 0 && response.Transfer != null ? Math.Max(1, speed / 10) : response.Body.Length;
+            for (int sent = 0; sent < response.Body.Length; sent += chunk)
+            {
+                if (sent > 0) Thread.Sleep(100);
+                stream.Write(response.Body, sent, Math.Min(chunk, response.Body.Length - sent));
+            }
         }
 
         Response Serve(Request r)
@@ -246,6 +298,7 @@ namespace Sites
             {
                 case "dataup.de": return Dataup(r);
                 case "uploading.com": return Uploading(r);
+                case "depositfiles.com": return Deposit(r);
                 default: return new Response { Status = 404, Body = Encoding.UTF8.GetBytes("no such site") };
             }
         }
@@ -263,6 +316,11 @@ namespace Sites
                 else if (args[i] == "-auth") server.Auth[int.Parse(args[i + 1].Split('=')[0])] = args[i + 1].Substring(args[i + 1].IndexOf('=') + 1);
                 else if (args[i] == "-catalogue") catalogue = args[i + 1];
                 else if (args[i] == "-wait") server.Wait = int.Parse(args[i + 1]);
+                else if (args[i] == "-speed") server.Speed = int.Parse(args[i + 1]);
+                else if (args[i] == "-slots") server.FreeSlots = int.Parse(args[i + 1]);
+                else if (args[i] == "-limit") server.FreeLimit = int.Parse(args[i + 1]);
+                else if (args[i] == "-minutes") server.LimitMinutes = int.Parse(args[i + 1]);
+                else if (args[i] == "-capacity") server.Capacity = int.Parse(args[i + 1]);
             }
             server.Load(catalogue);
             server.Start(ports.Count > 0 ? ports.ToArray() : new[] { 8080 });

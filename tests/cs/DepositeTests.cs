@@ -1,0 +1,134 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Threading;
+using ExampleHost;
+using Interfaces;
+using Xunit;
+using static Harness;
+
+public class DepositeTests
+{
+    const string Link = "http://depositfiles.com/files/d77";
+
+    /// <summary>A host that runs a hook just before it fetches the direct link.</summary>
+    class HookedHost : Host, Ihost
+    {
+        public Action BeforeDownload;
+
+        void Ihost.start_download_directLink(int timeToDownload, int tab)
+        {
+            BeforeDownload?.Invoke();
+            start_download_directLink(timeToDownload, tab);
+        }
+    }
+
+    [Fact]
+    public void DownloadSavesTheFile()
+    {
+        var server = StartServer();
+        var host = NewHost(server);
+        Assert.True(host.Run(Link));
+        Assert.Equal("photos.rar", Path.GetFileName(host.SavedFile));
+        Assert.Equal(server.Find("depositfiles.com", "d77").Content(), File.ReadAllBytes(host.SavedFile));
+        server.Stop();
+    }
+
+    [Fact]
+    public void InfoGivesNameAndSize()
+    {
+        var server = StartServer();
+        var host = NewHost(server);
+        host.Mode = 2;
+        host.Run(Link);
+        Assert.Contains("set_Filename photos.rar", host.Calls);
+        Assert.Contains("set_velkostSubora 19.5 KB", host.Calls);
+        Assert.Contains(server.Seen, s => s.EndsWith("GET http://depositfiles.com/en/files/d77"));
+        server.Stop();
+    }
+
+    [Fact]
+    public void DeadLinkIsMarkedRedAndSkipped()
+    {
+        var server = StartServer();
+        var host = NewHost(server);
+        Assert.False(host.Run("http://depositfiles.com/files/none"));
+        Assert.Contains("set_linkToRed 0", host.Calls);
+        Assert.Equal("Next_Link", host.Calls.Last());
+        server.Stop();
+    }
+
+    [Fact]
+    public void ProxiesCarryTheRequests() => Harness.ProxiesCarryTheRequests(Link);
+
+    [Fact]
+    public void BusySlotsAndFullCapacityReload()
+    {
+        var server = StartServer();
+        server.FreeSlots = 0;
+        var host = NewHost(server);
+        Assert.False(host.Run(Link));
+        Assert.Contains("listbox -1 We are sorry, but all downloading slots for your country are busy.", host.Calls);
+        Assert.Equal(host.MaxRuns, host.Calls.Count(c => c == "reload 0"));
+        server.FreeSlots = 10;
+        server.Capacity = 0;
+        host = NewHost(server);
+        Assert.False(host.Run(Link));
+        Assert.Contains("toolstrip -1 sorry, the free service is at full capacity", host.Calls);
+        Assert.Contains("FailedDwnlLink True", host.Calls);
+        Assert.Equal(host.MaxRuns, host.Calls.Count(c => c == "reload 0"));
+        server.Stop();
+    }
+
+    [Fact]
+    public void UsedUpLimitReconnectsAfterTheMinutesGiven()
+    {
+        var server = StartServer();
+        server.FreeLimit = 1;
+        server.LimitMinutes = 45;
+        var host = NewHost(server);
+        Assert.True(host.Run(Link));
+        Assert.False(host.Run(Link));
+        Assert.Equal("reconect 45", host.Calls.Last());
+        server.LimitMinutes = 90;
+        Assert.False(host.Run(Link));
+        Assert.Equal("reconect 90", host.Calls.Last());
+        server.Stop();
+    }
+
+    [Fact]
+    public void RunningDownloadMovesToTheNextProxy()
+    {
+        var server = StartServer();
+        server.Speed = 10000;
+        string busy = "127.0.0.1:" + server.Ports[0], free = "joe:secret@127.0.0.1:" + server.Ports[1];
+        Thread StartSlowDownload()
+        {
+            var other = NewHost(server);
+            other.Proxy = busy;
+            var thread = new Thread(() => other.Run(Link));
+            thread.Start();
+            while (thread.IsAlive && server.Running("depositfiles.com", server.Ports[0]) == 0) Thread.Sleep(20);
+            return thread;
+        }
+        // The page already tells of the running download.
+        var slow = StartSlowDownload();
+        var host = NewHost(server);
+        host.ProxyList.AddRange(new[] { busy, free });
+        Assert.True(host.Run(Link));
+        Assert.Contains("toolstrip 47 ", host.Calls);
+        Assert.Contains("changeProxylist", host.Calls);
+        slow.Join();
+        // The download starts between the page and the direct link.
+        var hooked = new HookedHost { OutputDir = host.OutputDir };
+        hooked.LoadPlugins(Path.GetDirectoryName(typeof(Harness).Assembly.Location));
+        hooked.ProxyList.AddRange(new[] { busy, free });
+        hooked.BeforeDownload = () => { if (slow.ThreadState == ThreadState.Stopped) slow = StartSlowDownload(); };
+        Assert.True(hooked.Run(Link));
+        Assert.Contains("toolstrip -1 You are already downloading a file!", hooked.Calls);
+        Assert.Contains("FailedDwnlLink True", hooked.Calls);
+        Assert.EndsWith("photos.rar", hooked.SavedFile);
+        slow.Join();
+        server.Stop();
+    }
+}
