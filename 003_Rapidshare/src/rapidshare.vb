@@ -437,6 +437,9 @@ Public Class rapidshare
                 objHost.reconect(cas_do_zaciatku, mtab)
                 Exit Sub
 
+            ElseIf down.Contains("you have reached the limit for free users") Then
+                objHost.reconect(cakaci_cas(down), mtab)
+                Exit Sub
             End If
 
             ' Adding 8 skips `action="` and subtracting 2 drops the closing quote and space before

@@ -7,7 +7,9 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Net;
+using System.Net.Security;
 using System.Net.Sockets;
+using System.Security.Cryptography.X509Certificates;
 using System.Text;
 using System.Threading;
 
@@ -211,15 +213,34 @@ namespace Sites
                         while (stream.ReadByte() >= 0) { }
                         return;
                     }
-                    ReadBody(stream, request);
-                    lock (Seen) Seen.Add(port + " " + request.Method + " http://" + request.Site + request.Path);
-                    var response = Serve(request);
-                    if (response.Transfer != null) lock (running) running.Add(response.Transfer);
-                    try { Write(stream, response, Speed); }
-                    finally { if (response.Transfer != null) lock (running) running.Remove(response.Transfer); }
+                    if (request.Method == "CONNECT")
+                    {
+                        // A tunnel for https: the site's requests come through it encrypted with
+                        // the stand-in's certificate (ssl.pfx, whose ssl.crt the run trusts).
+                        var greeting = Encoding.ASCII.GetBytes("HTTP/1.1 200 Connection established\r\n\r\n");
+                        stream.Write(greeting, 0, greeting.Length);
+                        using (var ssl = new SslStream(stream))
+                        {
+                            ssl.AuthenticateAsServer(new X509Certificate2(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(typeof(Server).Assembly.Location), "ssl.pfx"), ""));
+                            request = Read(ssl, port);
+                            if (request != null) Answer(ssl, request, "https://");
+                        }
+                        return;
+                    }
+                    Answer(stream, request, "http://");
                 }
                 catch (Exception e) when (e is IOException || e is SocketException) { }
             }
+        }
+
+        void Answer(Stream stream, Request request, string scheme)
+        {
+            ReadBody(stream, request);
+            lock (Seen) Seen.Add(request.Port + " " + request.Method + " " + scheme + request.Site + request.Path);
+            var response = Serve(request);
+            if (response.Transfer != null) lock (running) running.Add(response.Transfer);
+            try { Write(stream, response, Speed); }
+            finally { if (response.Transfer != null) lock (running) running.Remove(response.Transfer); }
         }
 
         static bool Authorized(Request request, string userAndPassword)
@@ -248,7 +269,8 @@ namespace Sites
                 int colon = line.IndexOf(':');
                 request.Headers[line.Substring(0, colon).Trim()] = line.Substring(colon + 1).Trim();
             }
-            if (request.Path.StartsWith("http"))
+            if (request.Method == "CONNECT") request.Site = request.Path.Split(':')[0];
+            else if (request.Path.StartsWith("http"))
             {
                 var uri = new Uri(request.Path);
                 request.Site = uri.Host;
@@ -299,6 +321,7 @@ namespace Sites
                 case "dataup.de": return Dataup(r);
                 case "uploading.com": return Uploading(r);
                 case "depositfiles.com": return Deposit(r);
+                case var site when site.EndsWith("rapidshare.com"): return Rapidshare(r);
                 default: return new Response { Status = 404, Body = Encoding.UTF8.GetBytes("no such site") };
             }
         }

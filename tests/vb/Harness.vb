@@ -1,5 +1,6 @@
 Imports System.IO
 Imports ExampleHost
+Imports Interfaces
 Imports Sites
 Imports Xunit
 
@@ -28,5 +29,46 @@ Module Harness
     ''' <summary>True when the server saw every request of the run on that port.</summary>
     Function AllOn(ByVal server As Server, ByVal port As Integer) As Boolean
         Return server.Seen.Count > 0 AndAlso server.Seen.All(Function(s) s.StartsWith(port & " "))
+    End Function
+
+    ''' <summary>Runs the link through the list's entries, one run each, then the fixed proxy, and checks each run's port.</summary>
+    Sub ProxiesCarryTheRequests(ByVal server As Server, ByVal link As String)
+        Dim host = NewHost(server)
+        host.ProxyList.AddRange({"joe:secret@127.0.0.1:" & server.Ports(1), "127.0.0.1:" & server.Ports(0)})
+        For Each port In {server.Ports(1), server.Ports(0), -1}
+            If port = -1 Then
+                host.ProxyList.Clear()
+                host.Proxy = "joe:secret@127.0.0.1:" & server.Ports(1)
+                port = server.Ports(1)
+            End If
+            server.Seen.Clear()
+            Assert.True(host.Run(link))
+            Assert.True(AllOn(server, port))
+        Next
+        server.Stop()
+    End Sub
+
+    ''' <summary>A host that runs a hook just before it fetches the direct link.</summary>
+    Class HookedHost
+        Inherits Host
+        Implements Ihost
+        Public BeforeDownload As Action
+
+        Private Sub HookedStart(ByVal timeToDownload As Integer, ByVal tab As Integer) Implements Ihost.start_download_directLink
+            BeforeDownload?.Invoke()
+            start_download_directLink(timeToDownload, tab)
+        End Sub
+    End Class
+
+    ''' <summary>Starts a slow download of the link from the port and returns once it is running.</summary>
+    Function StartSlowDownload(ByVal server As Server, ByVal port As Integer, ByVal link As String, ByVal site As String) As Threading.Thread
+        Dim other = NewHost(server)
+        other.Proxy = "127.0.0.1:" & port
+        Dim thread As New Threading.Thread(Sub() other.Run(link))
+        thread.Start()
+        While thread.IsAlive AndAlso server.Running(site, port) = 0
+            Threading.Thread.Sleep(20)
+        End While
+        Return thread
     End Function
 End Module
