@@ -361,9 +361,7 @@ Public Class uploaded : Implements Interfaces.Iplugin
             End If
 
 
-            ' creds holds user and password in the @ form but host and port in the plain form, so
-            ' the logged pair differs between the two formats.
-            objHost.send_text_to_listbox("proxy: " & creds(0) & " : " & creds(1), -1, mtab)
+            objHost.send_text_to_listbox("proxy: " & str2.Address.Host & " : " & str2.Address.Port, -1, mtab)
         ElseIf mproxy Then
 
             str2 = New WebProxy(mproxy_url, mproxy_port)

@@ -302,7 +302,7 @@ namespace Sites
         static void Write(Stream stream, Response response, int speed = 0)
         {
             var head = new StringBuilder($"HTTP/1.1 {response.Status} {(HttpStatusCode)response.Status}\r\n");
-            head.Append($"Content-Type: {response.Type}\r\nContent-Length: {response.Body.Length}\r\nConnection: close\r\n");
+            head.Append($"Content-Type: {response.Type}\r\nContent-Length: {response.Body.Length}\r\nConnection: close\r\nProxy-Connection: close\r\n");
             response.Headers.ForEach(h => head.Append(h + "\r\n"));
             var bytes = Encoding.ASCII.GetBytes(head.Append("\r\n").ToString());
             stream.Write(bytes, 0, bytes.Length);
@@ -322,6 +322,7 @@ namespace Sites
                 case "uploading.com": return Uploading(r);
                 case "depositfiles.com": return Deposit(r);
                 case var site when site.EndsWith("rapidshare.com"): return Rapidshare(r);
+                case var site when site.EndsWith("uploaded.to") || site == "ul.to": return Uploaded(r);
                 default: return new Response { Status = 404, Body = Encoding.UTF8.GetBytes("no such site") };
             }
         }

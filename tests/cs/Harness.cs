@@ -42,6 +42,7 @@ static class Harness
         host.ProxyList.AddRange(new[] { "joe:secret@127.0.0.1:" + server.Ports[1], "127.0.0.1:" + server.Ports[0] });
         Assert.True(host.Run(link));
         Assert.True(AllOn(server, server.Ports[1]));
+        Assert.Contains("listbox -1 proxy: 127.0.0.1 : " + server.Ports[1], host.Calls);
         server.Seen.Clear();
         Assert.True(host.Run(link));
         Assert.True(AllOn(server, server.Ports[0]));

@@ -44,6 +44,7 @@ Module Harness
             server.Seen.Clear()
             Assert.True(host.Run(link))
             Assert.True(AllOn(server, port))
+            Assert.Contains("listbox -1 proxy: 127.0.0.1 : " & port, host.Calls)
         Next
         server.Stop()
     End Sub
