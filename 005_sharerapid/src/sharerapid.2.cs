@@ -1,5 +1,6 @@
 using Interfaces;
 using System;
+using System.Globalization;
 using System.Net;
 using System.Web;
 
@@ -66,7 +67,25 @@ namespace sharerapid
 
                 WebProxy proxy = new WebProxy();
 
-                if (mproxy)
+                if (mproxy_list)
+                {
+                    // A list entry is "host:port" or "user:password@host:port".
+                    string entry = Convert.ToString(objHost.get_value(4, mtab));
+                    string[] address = entry.Substring(entry.IndexOf("@") + 1).Split(':');
+                    proxy = new WebProxy(address[0], Convert.ToInt32(address[1]));
+                    if (entry.Contains("@"))
+                    {
+                        string[] credentials = entry.Split('@')[0].Split(':');
+                        proxy.Credentials = new NetworkCredential(credentials[0], credentials[1]);
+                    }
+                    else
+                    {
+                        proxy.UseDefaultCredentials = true;
+                    }
+
+                    objHost.send_text_to_listbox("proxy: " + address[0] + " : " + address[1], -1, mtab);
+                }
+                else if (mproxy)
                 {
                     proxy = new WebProxy(mproxy_url, mproxy_port);
 
@@ -138,9 +157,8 @@ namespace sharerapid
                     pos1 = tmp.ToLower().IndexOf("kredit:");
                     pos1 = tmp.ToLower().IndexOf("<td>", pos1) + 4;
                     pos2 = tmp.ToLower().IndexOf(" ", pos1);
-                    // The dot is swapped for a comma, which parses only under a culture with a
-                    // decimal comma. Example: "12.5" becomes "12,5" and parses as 12.5.
-                    kredit = Convert.ToSingle(tmp.Substring(pos1, pos2 - pos1).Trim().Replace(".", ","));
+                    // The page writes a decimal dot. Example: "12.5" parses as 12.5.
+                    kredit = Convert.ToSingle(tmp.Substring(pos1, pos2 - pos1).Trim(), CultureInfo.InvariantCulture);
 
                     pos1 = pos2 + 1;
                     pos2 = tmp.ToLower().IndexOf(" ", pos1);
@@ -155,7 +173,7 @@ namespace sharerapid
                     pos1 = tmp.ToLower().IndexOf("hodiny", pos2);
                     pos1 = tmp.ToLower().IndexOf("<td>", pos1) + 4;
                     pos2 = tmp.ToLower().IndexOf(" ", pos1);
-                    hours = Convert.ToSingle(tmp.Substring(pos1, pos2 - pos1).Trim().Replace(".", ","));
+                    hours = Convert.ToSingle(tmp.Substring(pos1, pos2 - pos1).Trim(), CultureInfo.InvariantCulture);
 
                     // Not advanced past the space. The unit is taken up to </td> and the leading
                     // space is trimmed.

@@ -126,14 +126,20 @@ namespace Sites
             lock (running) return running.Count(t => port == 0 ? t.EndsWith(" " + site) : t == port + " " + site);
         }
 
+        /// <summary>When this address started its free downloads on the site within LimitMinutes.</summary>
+        List<DateTime> Recent(Request r)
+        {
+            lock (started) return started.Where(s => s.Key == r.Port + " " + r.Site && s.Value > DateTime.Now.AddMinutes(-LimitMinutes)).Select(s => s.Value).ToList();
+        }
+
+        /// <summary>Free downloads this address may still start on the site within LimitMinutes.</summary>
+        internal int FreeLeft(Request r) => Math.Max(0, FreeLimit - Recent(r).Count);
+
         /// <summary>Minutes until this address may start another free download on the site (0: now).</summary>
         internal int LimitLeft(Request r)
         {
-            lock (started)
-            {
-                var mine = started.Where(s => s.Key == r.Port + " " + r.Site && s.Value > DateTime.Now.AddMinutes(-LimitMinutes)).ToList();
-                return mine.Count < FreeLimit ? 0 : (int)Math.Ceiling((mine[0].Value.AddMinutes(LimitMinutes) - DateTime.Now).TotalMinutes);
-            }
+            var mine = Recent(r);
+            return mine.Count < FreeLimit ? 0 : mine.Count == 0 ? LimitMinutes : (int)Math.Ceiling((mine[0].AddMinutes(LimitMinutes) - DateTime.Now).TotalMinutes);
         }
 
         /// <summary>The file as a free download: counted against the address's limit and the capacity.</summary>
@@ -323,6 +329,7 @@ namespace Sites
                 case "depositfiles.com": return Deposit(r);
                 case var site when site.EndsWith("rapidshare.com"): return Rapidshare(r);
                 case var site when site.EndsWith("uploaded.to") || site == "ul.to": return Uploaded(r);
+                case var site when ShareRapidHosts.Contains(site): return Sharerapid(r);
                 default: return new Response { Status = 404, Body = Encoding.UTF8.GetBytes("no such site") };
             }
         }

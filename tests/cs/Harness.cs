@@ -35,10 +35,12 @@ static class Harness
         server.Seen.Count > 0 && server.Seen.All(s => s.StartsWith(port + " "));
 
     /// <summary>Runs the link through the list's entries, one run each, and checks each run's port.</summary>
-    public static void ProxiesCarryTheRequests(string link)
+    public static void ProxiesCarryTheRequests(string link, string user = null, string pass = null)
     {
         var server = StartServer();
         var host = NewHost(server);
+        host.User = user;
+        host.Pass = pass;
         host.ProxyList.AddRange(new[] { "joe:secret@127.0.0.1:" + server.Ports[1], "127.0.0.1:" + server.Ports[0] });
         Assert.True(host.Run(link));
         Assert.True(AllOn(server, server.Ports[1]));

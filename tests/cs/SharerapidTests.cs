@@ -1,0 +1,58 @@
+using System.IO;
+using System.Linq;
+using Xunit;
+using static Harness;
+
+public class SharerapidTests
+{
+    const string Link = "http://share-rapid.com/soubor/3301/song.mp3";
+
+    [Fact]
+    public void DownloadOnEveryHostTakesTheSizeOffTheCredit()
+    {
+        var server = StartServer();
+        var host = NewHost(server);
+        host.User = "karel";
+        host.Pass = "heslo";
+        Assert.True(host.Run(Link));
+        Assert.Contains("listbox -1 Kredit: 150 KB", host.Calls);
+        Assert.Contains("listbox -1 Do další hodiny můžete stáhnout ještě: 10 souborů", host.Calls);
+        Assert.Equal(server.Find("share-rapid.com", "3301").Content(), File.ReadAllBytes(host.SavedFile));
+        Assert.True(host.Run("http://e-stahuj.cz/soubor/3301/song.mp3"));
+        Assert.Contains("listbox -1 Kredit: 90 KB", host.Calls);
+        Assert.Equal(30, server.Accounts.Single(a => a.Name == "karel").Credit);
+        server.Stop();
+    }
+
+    [Fact]
+    public void InfoGivesNameAndSize()
+    {
+        var server = StartServer();
+        var host = NewHost(server);
+        host.Mode = 2;
+        host.Run(Link);
+        Assert.Contains("set_Filename song.mp3", host.Calls);
+        Assert.Contains("set_velkostSubora 60.0 KB", host.Calls);
+        server.Stop();
+    }
+
+    [Fact]
+    public void UsedUpCreditAndFreeLimitStopTheDownload()
+    {
+        var server = StartServer();
+        server.Accounts.Single(a => a.Name == "karel").Credit = 10;
+        server.FreeLimit = 1;
+        var host = NewHost(server);
+        host.User = "karel";
+        host.Pass = "heslo";
+        Assert.True(host.Run(Link));
+        Assert.Equal(10, server.Accounts.Single(a => a.Name == "karel").Credit);
+        Assert.False(host.Run(Link));
+        Assert.Contains("toolstrip -1 Již vám došel kredit a vyčerpal jste Free limit", host.Calls);
+        Assert.Equal("errorInPlugin", host.Calls.Last());
+        server.Stop();
+    }
+
+    [Fact]
+    public void ProxiesCarryTheRequests() => Harness.ProxiesCarryTheRequests(Link, "karel", "heslo");
+}
