@@ -263,9 +263,9 @@ Public Class zdielanie
             wClient.Proxy = r_proxy
             Try
                 objHost.send_text_to_listbox(murl, 44, mtab)
-                ' The page is decoded with the system's default ANSI code page, and the Slovak
-                ' markers searched for below are only found if they survive that decoding.
-                wClient.Encoding = Encoding.Default
+                ' The page is in the Central European code page (windows-1250), in which the Slovak
+                ' markers searched for below are written.
+                wClient.Encoding = Encoding.GetEncoding(1250)
                 Dim x As String = wClient.DownloadString(url)
 
                 ' If the response has no Set-Cookie header this returns Nothing, and cooks(0)
