@@ -331,6 +331,7 @@ namespace Sites
                 case var site when site.EndsWith("uploaded.to") || site == "ul.to": return Uploaded(r);
                 case var site when ShareRapidHosts.Contains(site): return Sharerapid(r);
                 case "zdielanie.sk": return Zdielanie(r);
+                case "freakshare.net": return Freakshare(r);
                 default: return new Response { Status = 404, Body = Encoding.UTF8.GetBytes("no such site") };
             }
         }
