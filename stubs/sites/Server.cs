@@ -332,6 +332,7 @@ namespace Sites
                 case var site when ShareRapidHosts.Contains(site): return Sharerapid(r);
                 case "zdielanie.sk": return Zdielanie(r);
                 case "freakshare.net": return Freakshare(r);
+                case var site when site.EndsWith("sendspace.com"): return Sendspace(r);
                 default: return new Response { Status = 404, Body = Encoding.UTF8.GetBytes("no such site") };
             }
         }

@@ -1,27 +1,12 @@
-using System;
 using System.IO;
 using System.Linq;
 using System.Threading;
-using ExampleHost;
-using Interfaces;
 using Xunit;
 using static Harness;
 
 public class DepositeTests
 {
     const string Link = "http://depositfiles.com/files/d77";
-
-    /// <summary>A host that runs a hook just before it fetches the direct link.</summary>
-    class HookedHost : Host, Ihost
-    {
-        public Action BeforeDownload;
-
-        void Ihost.start_download_directLink(int timeToDownload, int tab)
-        {
-            BeforeDownload?.Invoke();
-            start_download_directLink(timeToDownload, tab);
-        }
-    }
 
     [Fact]
     public void DownloadSavesTheFile()
@@ -102,17 +87,8 @@ public class DepositeTests
         var server = StartServer();
         server.Speed = 10000;
         string busy = "127.0.0.1:" + server.Ports[0], free = "joe:secret@127.0.0.1:" + server.Ports[1];
-        Thread StartSlowDownload()
-        {
-            var other = NewHost(server);
-            other.Proxy = busy;
-            var thread = new Thread(() => other.Run(Link));
-            thread.Start();
-            while (thread.IsAlive && server.Running("depositfiles.com", server.Ports[0]) == 0) Thread.Sleep(20);
-            return thread;
-        }
         // The page already tells of the running download.
-        var slow = StartSlowDownload();
+        var slow = StartSlowDownload(server, server.Ports[0], Link, "depositfiles.com");
         var host = NewHost(server);
         host.ProxyList.AddRange(new[] { busy, free });
         Assert.True(host.Run(Link));
@@ -120,10 +96,9 @@ public class DepositeTests
         Assert.Contains("changeProxylist", host.Calls);
         slow.Join();
         // The download starts between the page and the direct link.
-        var hooked = new HookedHost { OutputDir = host.OutputDir };
-        hooked.LoadPlugins(Path.GetDirectoryName(typeof(Harness).Assembly.Location));
+        var hooked = NewHost(server, new HookedHost());
         hooked.ProxyList.AddRange(new[] { busy, free });
-        hooked.BeforeDownload = () => { if (slow.ThreadState == ThreadState.Stopped) slow = StartSlowDownload(); };
+        hooked.BeforeDownload = () => { if (slow.ThreadState == ThreadState.Stopped) slow = StartSlowDownload(server, server.Ports[0], Link, "depositfiles.com"); };
         Assert.True(hooked.Run(Link));
         Assert.Contains("toolstrip -1 You are already downloading a file!", hooked.Calls);
         Assert.Contains("FailedDwnlLink True", hooked.Calls);

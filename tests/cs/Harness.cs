@@ -1,7 +1,10 @@
+using System;
 using System.IO;
 using System.Linq;
 using System.Net;
+using System.Threading;
 using ExampleHost;
+using Interfaces;
 using Sites;
 using Xunit;
 
@@ -23,11 +26,37 @@ static class Harness
         return server;
     }
 
-    public static Host NewHost(Server server)
+    public static T NewHost<T>(Server server, T host) where T : Host
     {
-        var host = new Host { OutputDir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()), Proxy = "127.0.0.1:" + server.Ports[0] };
+        host.OutputDir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+        host.Proxy = "127.0.0.1:" + server.Ports[0];
         host.LoadPlugins(Folder);
         return host;
+    }
+
+    public static Host NewHost(Server server) => NewHost(server, new Host());
+
+    /// <summary>A host that runs a hook just before it fetches the direct link.</summary>
+    public class HookedHost : Host, Ihost
+    {
+        public Action BeforeDownload;
+
+        void Ihost.start_download_directLink(int timeToDownload, int tab)
+        {
+            BeforeDownload?.Invoke();
+            start_download_directLink(timeToDownload, tab);
+        }
+    }
+
+    /// <summary>Starts a slow download of the link from the port and returns once it is running.</summary>
+    public static Thread StartSlowDownload(Server server, int port, string link, string site)
+    {
+        var other = NewHost(server);
+        other.Proxy = "127.0.0.1:" + port;
+        var thread = new Thread(() => other.Run(link));
+        thread.Start();
+        while (thread.IsAlive && server.Running(site, port) == 0) Thread.Sleep(20);
+        return thread;
     }
 
     /// <summary>True when the server saw every request of the run on that port.</summary>

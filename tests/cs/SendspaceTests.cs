@@ -1,0 +1,70 @@
+using System.IO;
+using System.Linq;
+using Xunit;
+using static Harness;
+
+public class SendspaceTests
+{
+    const string Link = "http://www.sendspace.com/file/s5x";
+
+    [Fact]
+    public void DownloadDecodesTheLinkAndSavesTheFile()
+    {
+        var server = StartServer();
+        var host = NewHost(server);
+        Assert.True(host.Run(Link));
+        Assert.Equal("slides.ppt", Path.GetFileName(host.SavedFile));
+        Assert.Equal(server.Find("sendspace.com", "s5x").Content(), File.ReadAllBytes(host.SavedFile));
+        Assert.Contains(host.Calls, c => c.StartsWith("set_cookies SID=") && c.EndsWith("; OAGEO=SK; "));
+        server.Stop();
+    }
+
+    [Fact]
+    public void InfoGivesNameAndSize()
+    {
+        var server = StartServer();
+        var host = NewHost(server);
+        host.Mode = 2;
+        host.Run(Link);
+        Assert.Contains("set_Filename slides.ppt", host.Calls);
+        Assert.Contains("set_velkostSubora 34.2 KB", host.Calls);
+        server.Stop();
+    }
+
+    [Fact]
+    public void DeadLinkFullCapacityAndRunningDownloadMoveOn()
+    {
+        var server = StartServer();
+        var host = NewHost(server);
+        Assert.False(host.Run("http://www.sendspace.com/file/none"));
+        Assert.Contains("set_linkToRed 0", host.Calls);
+        Assert.Equal("Next_Link", host.Calls.Last());
+        server.Speed = 15000;
+        var slow = StartSlowDownload(server, server.Ports[0], Link, "sendspace.com");
+        Assert.False(host.Run(Link));
+        Assert.Contains("toolstrip -1 You cannot download more than one file at a time", host.Calls);
+        Assert.Equal("Next_Link", host.Calls.Last());
+        slow.Join();
+        server.Capacity = 0;
+        Assert.False(host.Run(Link));
+        Assert.Contains("toolstrip -1 Sorry, the free service is at full capacity.", host.Calls);
+        Assert.Equal("Next_Link", host.Calls.Last());
+        server.Stop();
+    }
+
+    [Fact]
+    public void FullCapacityAtTheDirectLinkReloads()
+    {
+        var server = StartServer();
+        var host = NewHost(server, new HookedHost());
+        host.BeforeDownload = () => server.Capacity = 0;
+        Assert.False(host.Run(Link));
+        Assert.Contains("toolstrip -1 sorry, the free service is at full capacity", host.Calls);
+        Assert.Contains("FailedDwnlLink True", host.Calls);
+        Assert.Equal("reload 0", host.Calls[host.Calls.IndexOf("FailedDwnlLink True") - 1]);
+        server.Stop();
+    }
+
+    [Fact]
+    public void ProxiesCarryTheRequests() => Harness.ProxiesCarryTheRequests(Link);
+}
