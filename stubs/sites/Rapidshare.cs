@@ -23,16 +23,15 @@ namespace Sites
             r.Site = "rapidshare.com";
             if (r.Path == "/cgi-bin/premiumzone.cgi") return PremiumZone(r);
             var entry = Find(r.Site, r.Segment(1));
-            int kb = entry == null ? 0 : (entry.Size + 1023) / 1024;
             Account account;
             lock (logins) logins.TryGetValue(r.Cookies.TryGetValue("enc", out var enc) ? enc : "", out account);
             if (entry == null) return Error("The file could not be found. Please check the download link.");
             if (r.Segment(3) != "") return Ticket(r, entry);
             if (account != null)
             {
-                if (account.Credit < kb) return Error("You have exceeded the download limit.");
+                if (account.Credit < entry.SizeInKb) return Error("You have exceeded the download limit.");
                 if (!onMirror) return new Response { Status = 302, Headers = { $"Location: http://rs42l3.rapidshare.com/files/{entry.Id}/{entry.Name}" } };
-                lock (logins) account.Credit -= kb;
+                lock (logins) account.Credit -= entry.SizeInKb;
                 return Response.File(entry);
             }
             if (r.Method == "POST" && r.Form.TryGetValue("dl.start", out var start) && start == "Free")
@@ -51,7 +50,7 @@ namespace Sites
 $@"<input type=""radio"" name=""mirror"" onclick=""document.dlf.action=\'{link(m)}\';"" /> {m}<br />")) + "</body></html>");
             }
             return Response.Page($@"<html><body><h1>{entry.Name}</h1>
-<p class=""downloadlink"">http://rapidshare.com/files/{entry.Id}/{entry.Name} <font>| {kb} KB</font></p>
+<p class=""downloadlink"">http://rapidshare.com/files/{entry.Id}/{entry.Name} <font>| {entry.SizeInKb} KB</font></p>
 <form id=""ff"" action=""http://rs42.rapidshare.com/files/{entry.Id}/{entry.Name}"" method=""post""><input type=""submit"" name=""dl.start"" value=""Free""></form></body></html>");
         }
 

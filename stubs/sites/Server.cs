@@ -20,6 +20,9 @@ namespace Sites
         public string Site, Id, Name;
         public int Size;
 
+        /// <summary>The size in whole KB, rounded up, as accounts are charged.</summary>
+        public int SizeInKb => (Size + 1023) / 1024;
+
         /// <summary>The file's bytes, made from its size.</summary>
         public byte[] Content()
         {
@@ -42,6 +45,9 @@ namespace Sites
         public Dictionary<string, string> Headers = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
         public Dictionary<string, string> Form = new Dictionary<string, string>();
         public Dictionary<string, string> Cookies = new Dictionary<string, string>();
+
+        /// <summary>"port site": the client address on this site, which its free downloads count against.</summary>
+        public string OnSite => Port + " " + Site;
 
         public string Segment(int index)
         {
@@ -86,6 +92,9 @@ namespace Sites
         /// <summary>Free downloads the sites can still serve.</summary>
         public int Capacity = 1000;
         readonly List<TcpListener> listeners = new List<TcpListener>();
+        /// <summary>The certificate the https tunnels are answered with (ssl.pfx, whose ssl.crt the run trusts).</summary>
+        static readonly Lazy<X509Certificate2> certificate = new Lazy<X509Certificate2>(() =>
+            new X509Certificate2(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(typeof(Server).Assembly.Location), "ssl.pfx"), ""));
 
         public void Load(string path)
         {
@@ -129,7 +138,7 @@ namespace Sites
         /// <summary>When this address started its free downloads on the site within LimitMinutes.</summary>
         List<DateTime> Recent(Request r)
         {
-            lock (started) return started.Where(s => s.Key == r.Port + " " + r.Site && s.Value > DateTime.Now.AddMinutes(-LimitMinutes)).Select(s => s.Value).ToList();
+            lock (started) return started.Where(s => s.Key == r.OnSite && s.Value > DateTime.Now.AddMinutes(-LimitMinutes)).Select(s => s.Value).ToList();
         }
 
         /// <summary>Free downloads this address may still start on the site within LimitMinutes.</summary>
@@ -147,11 +156,11 @@ namespace Sites
         {
             lock (started)
             {
-                started.Add(new KeyValuePair<string, DateTime>(r.Port + " " + r.Site, DateTime.Now));
+                started.Add(new KeyValuePair<string, DateTime>(r.OnSite, DateTime.Now));
                 Capacity--;
             }
             var response = Response.File(file);
-            response.Transfer = r.Port + " " + r.Site;
+            response.Transfer = r.OnSite;
             return response;
         }
 
@@ -222,12 +231,12 @@ namespace Sites
                     if (request.Method == "CONNECT")
                     {
                         // A tunnel for https: the site's requests come through it encrypted with
-                        // the stand-in's certificate (ssl.pfx, whose ssl.crt the run trusts).
+                        // the stand-in's certificate.
                         var greeting = Encoding.ASCII.GetBytes("HTTP/1.1 200 Connection established\r\n\r\n");
                         stream.Write(greeting, 0, greeting.Length);
                         using (var ssl = new SslStream(stream))
                         {
-                            ssl.AuthenticateAsServer(new X509Certificate2(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(typeof(Server).Assembly.Location), "ssl.pfx"), ""));
+                            ssl.AuthenticateAsServer(certificate.Value);
                             request = Read(ssl, port);
                             if (request != null) Answer(ssl, request, "https://");
                         }

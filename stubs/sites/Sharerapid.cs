@@ -40,14 +40,13 @@ namespace Sites
             }
             var entry = Find(r.Site, r.Segment(1));
             if (entry == null) return Error("Soubor nebyl nalezen.");
-            int kb = (entry.Size + 1023) / 1024;
-            bool paid = account != null && account.Credit >= kb;
+            bool paid = account != null && account.Credit >= entry.SizeInKb;
             if (account != null && !paid && FreeLeft(r) == 0) return Error("Již vám došel kredit a vyčerpal jste free limit.");
             if (r.Segment(0) == "stahuj")
             {
                 if (account == null) return Error("Pro stažení se musíte přihlásit.");
                 if (!paid) return FreeFile(r, entry);
-                lock (logins) account.Credit -= kb;
+                lock (logins) account.Credit -= entry.SizeInKb;
                 return Response.File(entry);
             }
             return Response.Page($@"<html><head><title>{entry.Name} - Share-Rapid</title></head><body>

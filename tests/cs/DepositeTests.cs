@@ -1,4 +1,3 @@
-using System.IO;
 using System.Linq;
 using System.Threading;
 using Xunit;
@@ -13,9 +12,7 @@ public class DepositeTests
     {
         var server = StartServer();
         var host = NewHost(server);
-        Assert.True(host.Run(Link));
-        Assert.Equal("photos.rar", Path.GetFileName(host.SavedFile));
-        Assert.Equal(server.Find("depositfiles.com", "d77").Content(), File.ReadAllBytes(host.SavedFile));
+        AssertSaved(server, host, Link, "depositfiles.com", "d77");
         server.Stop();
     }
 
@@ -24,10 +21,7 @@ public class DepositeTests
     {
         var server = StartServer();
         var host = NewHost(server);
-        host.Mode = 2;
-        host.Run(Link);
-        Assert.Contains("set_Filename photos.rar", host.Calls);
-        Assert.Contains("set_velkostSubora 19.5 KB", host.Calls);
+        AssertInfo(host, Link, "photos.rar", "19.5 KB");
         Assert.Contains(server.Seen, s => s.EndsWith("GET http://depositfiles.com/en/files/d77"));
         server.Stop();
     }
@@ -37,9 +31,7 @@ public class DepositeTests
     {
         var server = StartServer();
         var host = NewHost(server);
-        Assert.False(host.Run("http://depositfiles.com/files/none"));
-        Assert.Contains("set_linkToRed 0", host.Calls);
-        Assert.Equal("Next_Link", host.Calls.Last());
+        AssertDeadLink(host, "http://depositfiles.com/files/none");
         server.Stop();
     }
 

@@ -59,6 +59,32 @@ static class Harness
         return thread;
     }
 
+    /// <summary>Runs the link and checks that the catalogue's file was saved under its name.</summary>
+    public static void AssertSaved(Server server, Host host, string link, string site, string id)
+    {
+        var file = server.Find(site, id);
+        Assert.True(host.Run(link));
+        Assert.Equal(file.Name, Path.GetFileName(host.SavedFile));
+        Assert.Equal(file.Content(), File.ReadAllBytes(host.SavedFile));
+    }
+
+    /// <summary>Runs a dead link: it is marked red and the host moves to the next link.</summary>
+    public static void AssertDeadLink(Host host, string link)
+    {
+        Assert.False(host.Run(link));
+        Assert.Contains("set_linkToRed 0", host.Calls);
+        Assert.Equal("Next_Link", host.Calls.Last());
+    }
+
+    /// <summary>Runs the link in mode 2 and checks the name and size handed over.</summary>
+    public static void AssertInfo(Host host, string link, string name, string size)
+    {
+        host.Mode = 2;
+        host.Run(link);
+        Assert.Contains("set_Filename " + name, host.Calls);
+        Assert.Contains("set_velkostSubora " + size, host.Calls);
+    }
+
     /// <summary>True when the server saw every request of the run on that port.</summary>
     public static bool AllOn(Server server, int port) =>
         server.Seen.Count > 0 && server.Seen.All(s => s.StartsWith(port + " "));

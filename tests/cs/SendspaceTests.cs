@@ -1,4 +1,3 @@
-using System.IO;
 using System.Linq;
 using Xunit;
 using static Harness;
@@ -12,9 +11,7 @@ public class SendspaceTests
     {
         var server = StartServer();
         var host = NewHost(server);
-        Assert.True(host.Run(Link));
-        Assert.Equal("slides.ppt", Path.GetFileName(host.SavedFile));
-        Assert.Equal(server.Find("sendspace.com", "s5x").Content(), File.ReadAllBytes(host.SavedFile));
+        AssertSaved(server, host, Link, "sendspace.com", "s5x");
         Assert.Contains(host.Calls, c => c.StartsWith("set_cookies SID=") && c.EndsWith("; OAGEO=SK; "));
         server.Stop();
     }
@@ -24,10 +21,7 @@ public class SendspaceTests
     {
         var server = StartServer();
         var host = NewHost(server);
-        host.Mode = 2;
-        host.Run(Link);
-        Assert.Contains("set_Filename slides.ppt", host.Calls);
-        Assert.Contains("set_velkostSubora 34.2 KB", host.Calls);
+        AssertInfo(host, Link, "slides.ppt", "34.2 KB");
         server.Stop();
     }
 
@@ -36,9 +30,7 @@ public class SendspaceTests
     {
         var server = StartServer();
         var host = NewHost(server);
-        Assert.False(host.Run("http://www.sendspace.com/file/none"));
-        Assert.Contains("set_linkToRed 0", host.Calls);
-        Assert.Equal("Next_Link", host.Calls.Last());
+        AssertDeadLink(host, "http://www.sendspace.com/file/none");
         server.Speed = 15000;
         var slow = StartSlowDownload(server, server.Ports[0], Link, "sendspace.com");
         Assert.False(host.Run(Link));

@@ -29,10 +29,7 @@ public class SharerapidTests
     {
         var server = StartServer();
         var host = NewHost(server);
-        host.Mode = 2;
-        host.Run(Link);
-        Assert.Contains("set_Filename song.mp3", host.Calls);
-        Assert.Contains("set_velkostSubora 60.0 KB", host.Calls);
+        AssertInfo(host, Link, "song.mp3", "60.0 KB");
         server.Stop();
     }
 

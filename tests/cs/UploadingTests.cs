@@ -1,5 +1,3 @@
-using System.IO;
-using System.Linq;
 using Xunit;
 using static Harness;
 
@@ -12,9 +10,7 @@ public class UploadingTests
     {
         var server = StartServer();
         var host = NewHost(server);
-        Assert.True(host.Run(Link));
-        Assert.Equal("report.pdf", Path.GetFileName(host.SavedFile));
-        Assert.Equal(server.Find("uploading.com", "u1").Content(), File.ReadAllBytes(host.SavedFile));
+        AssertSaved(server, host, Link, "uploading.com", "u1");
         server.Stop();
     }
 
@@ -23,10 +19,7 @@ public class UploadingTests
     {
         var server = StartServer();
         var host = NewHost(server);
-        host.Mode = 2;
-        host.Run(Link);
-        Assert.Contains("set_Filename report.pdf", host.Calls);
-        Assert.Contains("set_velkostSubora 29.3 KB", host.Calls);
+        AssertInfo(host, Link, "report.pdf", "29.3 KB");
         server.Stop();
     }
 
@@ -35,9 +28,7 @@ public class UploadingTests
     {
         var server = StartServer();
         var host = NewHost(server);
-        Assert.False(host.Run("http://uploading.com/files/none/x/"));
-        Assert.Contains("set_linkToRed 0", host.Calls);
-        Assert.Equal("Next_Link", host.Calls.Last());
+        AssertDeadLink(host, "http://uploading.com/files/none/x/");
         server.Stop();
     }
 

@@ -1,4 +1,3 @@
-Imports System.IO
 Imports Xunit
 
 Public Class DataupTests
@@ -7,9 +6,7 @@ Public Class DataupTests
         Dim server = StartServer()
         Dim host = NewHost(server)
         host.Proxy = "joe:secret@127.0.0.1:" & server.Ports(1)
-        Assert.True(host.Run("http://dataup.de/12345/file.zip"))
-        Assert.Equal("file.zip", Path.GetFileName(host.SavedFile))
-        Assert.Equal(server.Find("dataup.de", "12345").Content(), File.ReadAllBytes(host.SavedFile))
+        AssertSaved(server, host, "http://dataup.de/12345/file.zip", "dataup.de", "12345")
         Assert.True(AllOn(server, server.Ports(1)))
         server.Stop()
     End Sub
@@ -18,9 +15,7 @@ Public Class DataupTests
     Public Sub DeadLinkIsMarkedRedAndSkipped()
         Dim server = StartServer()
         Dim host = NewHost(server)
-        Assert.False(host.Run("http://dataup.de/999/none.zip"))
-        Assert.Contains("set_linkToRed 0", host.Calls)
-        Assert.Equal("Next_Link", host.Calls.Last())
+        AssertDeadLink(host, "http://dataup.de/999/none.zip")
         server.Stop()
     End Sub
 

@@ -1,4 +1,3 @@
-Imports System.IO
 Imports Xunit
 
 Public Class FreakshareTests
@@ -8,8 +7,7 @@ Public Class FreakshareTests
     Public Sub DownloadPostsTheWaitForm()
         Dim server = StartServer()
         Dim host = NewHost(server)
-        Assert.True(host.Run(Link))
-        Assert.Equal(server.Find("freakshare.net", "fs7").Content(), File.ReadAllBytes(host.SavedFile))
+        AssertSaved(server, host, Link, "freakshare.net", "fs7")
         Assert.Contains("toolstrip 63 0", host.Calls)
         Assert.Contains(host.Calls, Function(c) c.StartsWith("set_cookies PHPSESSID=") AndAlso c.EndsWith("; fb_language=en; "))
         Assert.EndsWith("POST http://freakshare.net/files/fs7/clip.mp4", server.Seen.Last())
@@ -20,9 +18,7 @@ Public Class FreakshareTests
     Public Sub MissingFileIsSkippedAndLongWaitReconnects()
         Dim server = StartServer()
         Dim host = NewHost(server)
-        Assert.False(host.Run("http://freakshare.net/files/none/x.zip.html"))
-        Assert.Contains("set_linkToRed 0", host.Calls)
-        Assert.Equal("Next_Link", host.Calls.Last())
+        AssertDeadLink(host, "http://freakshare.net/files/none/x.zip.html")
         server.FreeLimit = 1
         server.LimitMinutes = 5
         Assert.True(host.Run(Link))

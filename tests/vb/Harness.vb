@@ -26,6 +26,21 @@ Module Harness
         Return host
     End Function
 
+    ''' <summary>Runs the link and checks that the catalogue's file was saved under its name.</summary>
+    Sub AssertSaved(ByVal server As Server, ByVal host As Host, ByVal link As String, ByVal site As String, ByVal id As String)
+        Dim file = server.Find(site, id)
+        Assert.True(host.Run(link))
+        Assert.Equal(file.Name, Path.GetFileName(host.SavedFile))
+        Assert.Equal(file.Content(), IO.File.ReadAllBytes(host.SavedFile))
+    End Sub
+
+    ''' <summary>Runs a dead link: it is marked red and the host moves to the next link.</summary>
+    Sub AssertDeadLink(ByVal host As Host, ByVal link As String)
+        Assert.False(host.Run(link))
+        Assert.Contains("set_linkToRed 0", host.Calls)
+        Assert.Equal("Next_Link", host.Calls.Last())
+    End Sub
+
     ''' <summary>True when the server saw every request of the run on that port.</summary>
     Function AllOn(ByVal server As Server, ByVal port As Integer) As Boolean
         Return server.Seen.Count > 0 AndAlso server.Seen.All(Function(s) s.StartsWith(port & " "))

@@ -15,8 +15,7 @@ Public Class RapidshareTests
     Public Sub FreeDownloadSavesTheFile()
         Dim server = Start()
         Dim host = NewHost(server)
-        Assert.True(host.Run(Link))
-        Assert.Equal(server.Find("rapidshare.com", "4711").Content(), File.ReadAllBytes(host.SavedFile))
+        AssertSaved(server, host, Link, "rapidshare.com", "4711")
         Assert.Contains("set_Referer http://rs42.rapidshare.com/files/4711/holiday.avi", host.Calls)
         Assert.Contains("start_download_directLink 6", host.Calls)
         server.Stop()
@@ -85,9 +84,7 @@ Public Class RapidshareTests
     Public Sub DeadLinkIsMarkedRedAndSkipped()
         Dim server = Start()
         Dim host = NewHost(server)
-        Assert.False(host.Run("http://rapidshare.com/files/1/none.zip"))
-        Assert.Contains("set_linkToRed 0", host.Calls)
-        Assert.Equal("Next_Link", host.Calls.Last())
+        AssertDeadLink(host, "http://rapidshare.com/files/1/none.zip")
         server.Stop()
     End Sub
 

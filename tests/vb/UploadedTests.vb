@@ -1,4 +1,3 @@
-Imports System.IO
 Imports Xunit
 
 Public Class UploadedTests
@@ -7,9 +6,7 @@ Public Class UploadedTests
         Dim server = StartServer()
         Dim host = NewHost(server)
         For Each link In {"http://uploaded.to/file/ab12cd", "http://ul.to/ab12cd"}
-            Assert.True(host.Run(link))
-            Assert.Equal("manual.pdf", Path.GetFileName(host.SavedFile))
-            Assert.Equal(server.Find("uploaded.to", "ab12cd").Content(), File.ReadAllBytes(host.SavedFile))
+            AssertSaved(server, host, link, "uploaded.to", "ab12cd")
         Next
         server.Stop()
     End Sub
@@ -20,9 +17,7 @@ Public Class UploadedTests
         server.FreeLimit = 1
         server.LimitMinutes = 27
         Dim host = NewHost(server)
-        Assert.False(host.Run("http://uploaded.to/file/none"))
-        Assert.Contains("set_linkToRed 0", host.Calls)
-        Assert.Equal("Next_Link", host.Calls.Last())
+        AssertDeadLink(host, "http://uploaded.to/file/none")
         Assert.True(host.Run("http://ul.to/ab12cd"))
         Assert.False(host.Run("http://ul.to/ab12cd"))
         Assert.Contains("listbox 65 27 min", host.Calls)

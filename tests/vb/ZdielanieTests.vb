@@ -1,4 +1,3 @@
-Imports System.IO
 Imports Xunit
 
 Public Class ZdielanieTests
@@ -8,9 +7,7 @@ Public Class ZdielanieTests
     Public Sub DownloadSavesTheFile()
         Dim server = StartServer()
         Dim host = NewHost(server)
-        Assert.True(host.Run(Link))
-        Assert.Equal("archiv.zip", Path.GetFileName(host.SavedFile))
-        Assert.Equal(server.Find("zdielanie.sk", "Z9").Content(), File.ReadAllBytes(host.SavedFile))
+        AssertSaved(server, host, Link, "zdielanie.sk", "Z9")
         server.Stop()
     End Sub
 
@@ -18,9 +15,7 @@ Public Class ZdielanieTests
     Public Sub MissingFileIsSkippedAndBusyFileWaitedOut()
         Dim server = StartServer()
         Dim host = NewHost(server)
-        Assert.False(host.Run("http://www.zdielanie.sk/Z8/none.zip"))
-        Assert.Contains("set_linkToRed 0", host.Calls)
-        Assert.Equal("Next_Link", host.Calls.Last())
+        AssertDeadLink(host, "http://www.zdielanie.sk/Z8/none.zip")
         server.FreeSlots = 1
         server.Speed = 15000
         Dim slow = StartSlowDownload(server, server.Ports(0), Link, "zdielanie.sk")
