@@ -221,7 +221,9 @@ Public Class Host
 
     Public Sub start_download_directLink(ByVal timeToDownload As Integer, ByVal tab As Integer) Implements Ihost.start_download_directLink
         Say("start_download_directLink " & timeToDownload)
-        If pending <> "end" Then pending = "download"
+        If pending = "end" Then Return
+        pending = "download"
+        Threading.Thread.Sleep(timeToDownload * 1000)
     End Sub
 
     Public Sub Next_Link(ByVal tab As Integer) Implements Ihost.Next_Link

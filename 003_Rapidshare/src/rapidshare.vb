@@ -617,7 +617,7 @@ Public Class rapidshare
             Else
                 ind1 = data.IndexOf("<form id=""ff""")
                 If ind1 = -1 Then
-                    If data.Contains("the file could not be found") Then
+                    If data.ToLower.Contains("the file could not be found") Then
                         objHost.send_text_to_toolstrip("", 45, mtab)
                         objHost.set_linkToRed(mtab, 0)
                         objHost.Next_Link(mtab)

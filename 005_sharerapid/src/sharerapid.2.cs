@@ -67,25 +67,7 @@ namespace sharerapid
 
                 WebProxy proxy = new WebProxy();
 
-                if (mproxy_list)
-                {
-                    // A list entry is "host:port" or "user:password@host:port".
-                    string entry = Convert.ToString(objHost.get_value(4, mtab));
-                    string[] address = entry.Substring(entry.IndexOf("@") + 1).Split(':');
-                    proxy = new WebProxy(address[0], Convert.ToInt32(address[1]));
-                    if (entry.Contains("@"))
-                    {
-                        string[] credentials = entry.Split('@')[0].Split(':');
-                        proxy.Credentials = new NetworkCredential(credentials[0], credentials[1]);
-                    }
-                    else
-                    {
-                        proxy.UseDefaultCredentials = true;
-                    }
-
-                    objHost.send_text_to_listbox("proxy: " + address[0] + " : " + address[1], -1, mtab);
-                }
-                else if (mproxy)
+                if (mproxy)
                 {
                     proxy = new WebProxy(mproxy_url, mproxy_port);
 

@@ -43,8 +43,8 @@ static class Harness
 
         void Ihost.start_download_directLink(int timeToDownload, int tab)
         {
-            BeforeDownload?.Invoke();
             start_download_directLink(timeToDownload, tab);
+            BeforeDownload?.Invoke();
         }
     }
 
@@ -90,12 +90,10 @@ static class Harness
         server.Seen.Count > 0 && server.Seen.All(s => s.StartsWith(port + " "));
 
     /// <summary>Runs the link through the list's entries, one run each, and checks each run's port.</summary>
-    public static void ProxiesCarryTheRequests(string link, string user = null, string pass = null)
+    public static void ProxiesCarryTheRequests(string link)
     {
         var server = StartServer();
         var host = NewHost(server);
-        host.User = user;
-        host.Pass = pass;
         host.ProxyList.AddRange(new[] { "joe:secret@127.0.0.1:" + server.Ports[1], "127.0.0.1:" + server.Ports[0] });
         Assert.True(host.Run(link));
         Assert.True(AllOn(server, server.Ports[1]));

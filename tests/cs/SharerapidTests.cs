@@ -51,5 +51,20 @@ public class SharerapidTests
     }
 
     [Fact]
-    public void ProxiesCarryTheRequests() => Harness.ProxiesCarryTheRequests(Link, "karel", "heslo");
+    public void FixedProxyCarriesTheRequests()
+    {
+        var server = StartServer();
+        var host = NewHost(server);
+        host.User = "karel";
+        host.Pass = "heslo";
+        foreach (var port in server.Ports)
+        {
+            host.Proxy = (port == server.Ports[1] ? "joe:secret@" : "") + "127.0.0.1:" + port;
+            server.Seen.Clear();
+            Assert.True(host.Run(Link));
+            Assert.True(AllOn(server, port));
+            Assert.Contains("listbox -1 proxy: 127.0.0.1 : " + port, host.Calls);
+        }
+        server.Stop();
+    }
 }

@@ -71,8 +71,8 @@ Module Harness
         Public BeforeDownload As Action
 
         Private Sub HookedStart(ByVal timeToDownload As Integer, ByVal tab As Integer) Implements Ihost.start_download_directLink
-            BeforeDownload?.Invoke()
             start_download_directLink(timeToDownload, tab)
+            BeforeDownload?.Invoke()
         End Sub
     End Class
 

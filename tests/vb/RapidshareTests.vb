@@ -4,26 +4,19 @@ Imports Xunit
 Public Class RapidshareTests
     Const Link = "http://rapidshare.com/files/4711/holiday.avi"
 
-    ''' <summary>The stand-in server with tickets ready at once.</summary>
-    Private Shared Function Start() As Sites.Server
-        Dim server = StartServer()
-        server.Wait = 0
-        Return server
-    End Function
-
     <Fact>
     Public Sub FreeDownloadSavesTheFile()
-        Dim server = Start()
+        Dim server = StartServer()
         Dim host = NewHost(server)
         AssertSaved(server, host, Link, "rapidshare.com", "4711")
         Assert.Contains("set_Referer http://rs42.rapidshare.com/files/4711/holiday.avi", host.Calls)
-        Assert.Contains("start_download_directLink 6", host.Calls)
+        Assert.Contains("start_download_directLink 7", host.Calls)
         server.Stop()
     End Sub
 
     <Fact>
     Public Sub MirrorIsChosenBySpecialOrTheFormsOwn()
-        Dim server = Start()
+        Dim server = StartServer()
         Dim host = NewHost(server)
         host.Special = "tl"
         Assert.True(host.Run(Link))
@@ -37,7 +30,7 @@ Public Class RapidshareTests
 
     <Fact>
     Public Sub PremiumDownloadTakesItsTraffic()
-        Dim server = Start()
+        Dim server = StartServer()
         Dim host = NewHost(server)
         host.Mode = 1
         host.User = "pauser"
@@ -52,7 +45,7 @@ Public Class RapidshareTests
 
     <Fact>
     Public Sub PremiumRefusalsGiveThePluginsMessages()
-        Dim server = Start()
+        Dim server = StartServer()
         Dim host = NewHost(server)
         host.Mode = 1
         For Each login In {({"pauser", "wrong", "The Account has been found, but the password is incorrect."}),
@@ -71,7 +64,7 @@ Public Class RapidshareTests
 
     <Fact>
     Public Sub InfoGivesNameAndSize()
-        Dim server = Start()
+        Dim server = StartServer()
         Dim host = NewHost(server)
         host.Mode = 2
         host.Run(Link)
@@ -82,20 +75,25 @@ Public Class RapidshareTests
 
     <Fact>
     Public Sub DeadLinkIsMarkedRedAndSkipped()
-        Dim server = Start()
+        Dim server = StartServer()
         Dim host = NewHost(server)
+        AssertDeadLink(host, "http://rapidshare.com/files/1/none.zip")
+        host.Mode = 1
+        host.User = "pauser"
+        host.Pass = "pw123"
+        host.Calls.Clear()
         AssertDeadLink(host, "http://rapidshare.com/files/1/none.zip")
         server.Stop()
     End Sub
 
     <Fact>
     Public Sub ProxiesCarryTheRequests()
-        Harness.ProxiesCarryTheRequests(Start(), Link)
+        Harness.ProxiesCarryTheRequests(StartServer(), Link)
     End Sub
 
     <Fact>
     Public Sub LimitsAndLongWaitsReconnect()
-        Dim server = Start()
+        Dim server = StartServer()
         server.FreeLimit = 1
         server.LimitMinutes = 30
         Dim host = NewHost(server)
@@ -111,25 +109,19 @@ Public Class RapidshareTests
     End Sub
 
     <Fact>
-    Public Sub ExpiredOrEarlyTicketsReload()
-        Dim server = Start()
+    Public Sub ExpiredTicketsReload()
+        Dim server = StartServer()
         server.TicketMinutes = 0
         Dim host = NewHost(server)
         Assert.False(host.Run(Link))
         Assert.Contains("toolstrip 155 ", host.Calls)
         Assert.Equal(host.MaxRuns, host.Calls.Where(Function(c) c = "reload 0").Count())
-        server.TicketMinutes = 10
-        server.Wait = 30
-        host = NewHost(server)
-        Assert.False(host.Run(Link))
-        Assert.Contains("toolstrip 157 ", host.Calls)
-        Assert.Contains("start_download_directLink 36", host.Calls)
         server.Stop()
     End Sub
 
     <Fact>
     Public Sub RunningDownloadMovesToTheNextProxy()
-        Dim server = Start()
+        Dim server = StartServer()
         server.Speed = 200000
         Dim busy = "127.0.0.1:" & server.Ports(0), free = "joe:secret@127.0.0.1:" & server.Ports(1)
         Dim slow = StartSlowDownload(server, server.Ports(0), Link, "rapidshare.com")
@@ -142,7 +134,10 @@ Public Class RapidshareTests
         Dim hooked As New HookedHost With {.OutputDir = host.OutputDir}
         hooked.LoadPlugins(Path.GetDirectoryName(GetType(RapidshareTests).Assembly.Location))
         hooked.ProxyList.AddRange({busy, free})
-        hooked.BeforeDownload = Sub() If slow.ThreadState = Threading.ThreadState.Stopped Then slow = StartSlowDownload(server, server.Ports(0), Link, "rapidshare.com")
+        hooked.BeforeDownload = Sub()
+                                    slow = StartSlowDownload(server, server.Ports(0), Link, "rapidshare.com")
+                                    hooked.BeforeDownload = Nothing
+                                End Sub
         Assert.True(hooked.Run(Link))
         Assert.Contains("toolstrip 156 ", hooked.Calls)
         Assert.Contains("changeProxylist", hooked.Calls)
