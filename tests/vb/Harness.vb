@@ -20,10 +20,15 @@ Module Harness
         Return server
     End Function
 
-    Function NewHost(ByVal server As Server) As Host
-        Dim host As New Host With {.OutputDir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()), .Proxy = "127.0.0.1:" & server.Ports(0)}
+    Function NewHost(Of T As Host)(ByVal server As Server, ByVal host As T) As T
+        host.OutputDir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        host.Proxy = "127.0.0.1:" & server.Ports(0)
         host.LoadPlugins(Folder)
         Return host
+    End Function
+
+    Function NewHost(ByVal server As Server) As Host
+        Return NewHost(server, New Host())
     End Function
 
     ''' <summary>Runs the link and checks that the catalogue's file was saved under its name.</summary>

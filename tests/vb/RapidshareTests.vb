@@ -1,4 +1,3 @@
-Imports System.IO
 Imports Xunit
 
 Public Class RapidshareTests
@@ -35,9 +34,8 @@ Public Class RapidshareTests
         host.Mode = 1
         host.User = "pauser"
         host.Pass = "pw123"
-        Assert.True(host.Run(Link))
+        AssertSaved(server, host, Link, "rapidshare.com", "4711")
         Assert.Contains("listbox -1 Traffic left: 100 MB", host.Calls)
-        Assert.Equal(server.Find("rapidshare.com", "4711").Content(), File.ReadAllBytes(host.SavedFile))
         Assert.Equal(100000 - 512, server.Accounts.Single(Function(a) a.Name = "pauser").Credit)
         Assert.Contains(server.Seen, Function(s) s.EndsWith("POST https://ssl.rapidshare.com/cgi-bin/premiumzone.cgi"))
         server.Stop()
@@ -131,8 +129,7 @@ Public Class RapidshareTests
         Assert.Contains("toolstrip 47 ", host.Calls)
         Assert.Contains("changeProxylist", host.Calls)
         slow.Join()
-        Dim hooked As New HookedHost With {.OutputDir = host.OutputDir}
-        hooked.LoadPlugins(Path.GetDirectoryName(GetType(RapidshareTests).Assembly.Location))
+        Dim hooked = NewHost(server, New HookedHost())
         hooked.ProxyList.AddRange({busy, free})
         hooked.BeforeDownload = Sub()
                                     slow = StartSlowDownload(server, server.Ports(0), Link, "rapidshare.com")
