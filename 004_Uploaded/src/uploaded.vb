@@ -333,12 +333,12 @@ Public Class uploaded : Implements Interfaces.Iplugin
         ' the system default proxy is not used either.
         Dim str2 As WebProxy = New WebProxy
 
+        Try
         ' The proxy list takes precedence; the single configured proxy is used only when the list
         ' option is off.
         If mproxy_list Then
-            ' The entry is expected as user:pass@host:port or host:port; this parsing runs before
-            ' the Try, so a malformed entry or non-numeric port throws out of geturl instead of
-            ' reaching errorInPlugin.
+            ' The entry is expected as user:pass@host:port or host:port; a malformed entry or
+            ' non-numeric port throws into the Catch, which reports it through errorInPlugin.
             proxystring = CStr(objHost.get_value(4, mtab))
 
 
@@ -380,7 +380,6 @@ Public Class uploaded : Implements Interfaces.Iplugin
         webget.Proxy = str2
 
 
-        Try
             ' Goes through the url property, which returns murl, so the host must set url before
             ' run_plugin.
             strSource = webget.DownloadString(url)

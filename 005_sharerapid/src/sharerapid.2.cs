@@ -91,7 +91,7 @@ namespace sharerapid
                 string hash;
                 string downlink;
 
-                url = "http://" + new Uri(murl).Host;
+                url = "https://" + new Uri(murl).Host;
 
                 // The login page is fetched first because it supplies both the session cookie and
                 // the form hash the post needs.
@@ -102,8 +102,8 @@ namespace sharerapid
                     string[] hlavicky;
                     hlavicky = web.ResponseHeaders.GetValues("Set-Cookie");
                     // Keeps only the first cookie, cut after its first ';'. Example: "sid=abc;
-                    // path=/" becomes "sid=abc;".
-                    cookie = hlavicky[0].Remove(hlavicky[0].IndexOf(";") + 1);
+                    // path=/" becomes "sid=abc;"; a cookie with no ';' is kept whole.
+                    cookie = hlavicky[0].Contains(";") ? hlavicky[0].Remove(hlavicky[0].IndexOf(";") + 1) : hlavicky[0];
                 }
                 catch (Exception e)
                 {
@@ -122,8 +122,8 @@ namespace sharerapid
                 hash = tmp.Substring(pos1, pos2 - pos1);
 
                 var postdata = "hash=" + hash;
-                postdata = postdata + "&login=" + mpa_meno;
-                postdata = postdata + "&pass1=" + mpa_heslo;
+                postdata = postdata + "&login=" + HttpUtility.UrlEncode(mpa_meno);
+                postdata = postdata + "&pass1=" + HttpUtility.UrlEncode(mpa_heslo);
                 postdata = postdata + "&sbmt=Přihlásit";
 
                 web.Headers.Set(HttpRequestHeader.ContentType, "application/x-www-form-urlencoded");
@@ -199,7 +199,7 @@ namespace sharerapid
                 pos2 = tmp.ToLower().IndexOf("\"", pos1);
                 downlink = tmp.Substring(pos1, pos2 - pos1);
 
-                // Relative links are made absolute against the http base. Both "/f" and "f" become
+                // Relative links are made absolute against the https base. Both "/f" and "f" become
                 // url + "/f".
                 if (!downlink.StartsWith("http"))
                 {
@@ -222,7 +222,7 @@ namespace sharerapid
                 // The session cookie is passed on so the host's own download is made as the
                 // logged-in user.
                 objHost.set_cookies(cookie, mtab);
-                objHost.set_directLink(downlink, "GET", mtab);
+                objHost.set_directLink(HttpUtility.HtmlDecode(downlink), "GET", mtab);
                 objHost.start_download_directLink(2, mtab);
             }
             catch (System.Threading.ThreadAbortException ex)

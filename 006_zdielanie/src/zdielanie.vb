@@ -215,6 +215,7 @@ Public Class zdielanie
         Do
             Dim wClient As New WebClient
             Dim r_proxy As WebProxy
+            Try
             wClient.Headers.Set(HttpRequestHeader.UserAgent, mUsrAgnt)
             wClient.Headers.Set(HttpRequestHeader.Accept, "*/*")
             wClient.Headers.Set(HttpRequestHeader.AcceptLanguage, "sk")
@@ -227,9 +228,8 @@ Public Class zdielanie
                 Dim uzy() As String
                 ' The host's value is parsed as user:password@host:port or as host:port. For
                 ' example, user:pw@proxyhost:8080 gives credentials user/pw and proxy proxyhost on
-                ' port 8080. A part without a colon, or a port that is not a number, throws before
-                ' the Try block, so the exception propagates to run_plugin's caller instead of
-                ' reaching errorInPlugin.
+                ' port 8080. A part without a colon, or a port that is not a number, throws into
+                ' the general handler below, which reports it through errorInPlugin.
                 Dim proxy As String = objHost.get_value(4, mtab)
 
                 If proxy.Contains("@") Then
@@ -261,7 +261,6 @@ Public Class zdielanie
                 End If
             End If
             wClient.Proxy = r_proxy
-            Try
                 objHost.send_text_to_listbox(murl, 44, mtab)
                 ' The page is in the Central European code page (windows-1250), in which the Slovak
                 ' markers searched for below are written.
@@ -274,9 +273,8 @@ Public Class zdielanie
 
                 Dim cookie As String = cooks(0)
                 ' Keeps the text up to and including the first semicolon, so "SID=abc; path=/"
-                ' becomes "SID=abc;". With no semicolon, IndexOf gives -1 and Remove(0) leaves an
-                ' empty string.
-                cookie = cookie.Remove(cookie.IndexOf(";") + 1)
+                ' becomes "SID=abc;". A cookie with no semicolon is kept whole.
+                If cookie.Contains(";") Then cookie = cookie.Remove(cookie.IndexOf(";") + 1)
 
                 ' Matched on the lowercased page, so any capitalization counts. The link is marked
                 ' red and the host moves to its next link without downloading.

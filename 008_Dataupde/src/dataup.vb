@@ -248,6 +248,7 @@ Public Class dataup
         Dim proxy As New WebProxy
 
 
+        Try
         If mproxy_list Then
             ' The host-supplied list entry is either "host:port" or "user:pw@host:port". The user
             ' part is split at the first colon and the host part at its colon.
@@ -255,13 +256,13 @@ Public Class dataup
             Dim ip_port() As String
 
             If ppomoc.Contains("@") Then
-                Dim pom = ppomoc.Split("@")
+                Dim pom_proxy = ppomoc.Split("@")
 
-                Dim heslo_def = pom(0).Split(":")
-                ip_port = pom(1).Split(":")
+                Dim heslo_def = pom_proxy(0).Split(":")
+                ip_port = pom_proxy(1).Split(":")
 
-                ' For "user:pw@host:3128", pom is {"user:pw", "host:3128"}, giving a proxy at host
-                ' port 3128 with credentials user / pw.
+                ' For "user:pw@host:3128", pom_proxy is {"user:pw", "host:3128"}, giving a proxy at
+                ' host port 3128 with credentials user / pw.
                 proxy = New WebProxy(ip_port(0), CType(ip_port(1), Integer))
                 proxy.Credentials = New NetworkCredential(heslo_def(0), heslo_def(1))
 
@@ -298,7 +299,6 @@ Public Class dataup
 
         wReq.Proxy = proxy
 
-        Try
             objHost.send_text_to_listbox(Me.url, Cls_SharedV.MessType.Url, mtab)
             Dim html_f As String = ""
 

@@ -318,7 +318,7 @@ Public Class freakshare
                     ' Keeps only the session and language cookies, cut at the first semicolon. For
                     ' example, "PHPSESSID=abc; path=/" adds "PHPSESSID=abc; " to the string.
                     If cook(i).ToString.ToLower.Contains("phpsessid") = True Or cook(i).ToString.ToLower.Contains("fb_languag") = True Then
-                        cookies &= cook(i).Remove(cook(i).IndexOf(";")) & "; "
+                        cookies &= If(cook(i).Contains(";"), cook(i).Remove(cook(i).IndexOf(";")), cook(i)) & "; "
                     End If
 
                 Next
@@ -344,11 +344,11 @@ Public Class freakshare
             Dim index2 As Integer = html.IndexOf(";", index1)
             Dim wait As Integer = CInt(html.Substring(index1, index2 - index1).Trim)
 
-            ' Waits over 30 seconds are handed to the host as minutes. CInt rounds halves to even:
-            ' 150 s gives 2.5 and becomes 2, while 90 s gives 1.5 and also becomes 2. The host
-            ' reconnects, and this method returns without downloading.
+            ' Waits over 30 seconds are handed to the host as whole minutes, rounded up so that
+            ' the wait is over: 89 s gives 2 and 150 s gives 3. The host reconnects, and this
+            ' method returns without downloading.
             If wait > 30 Then
-                wait = CInt(wait / 60)
+                wait = CInt(Math.Ceiling(wait / 60))
                 objHost.send_text_to_listbox(wait.ToString & " min", 65, mtab)
 
                 objHost.reconect(wait, mtab)

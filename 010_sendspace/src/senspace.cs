@@ -359,12 +359,12 @@ namespace sendspace
 					i += 1;
 				} else if (c > 191 & c < 224) {
 					f = Strings.Asc(q[i + 1]);
-					n += Strings.Chr((c & 31) << 6 | f & 63);
+					n += Strings.ChrW((c & 31) << 6 | f & 63);
 					i += 2;
 				} else {
 					f = Strings.Asc(q[i + 1]);
 					g = Strings.Asc(q[i + 2]);
-					n += Strings.Chr((c & 15) << 12 | (f & 63) << 6 | g & 63);
+					n += Strings.ChrW((c & 15) << 12 | (f & 63) << 6 | g & 63);
 					i += 3;
 				}
 			}
@@ -425,7 +425,7 @@ namespace sendspace
 						if (setCookies[index].Contains("SID") | setCookies[index].Contains("hi") | setCookies[index].Contains("OAID") | setCookies[index].Contains("OAGEO")) {
 							// Keeps each matching cookie up to and including its "; " separator,
 							// so the kept pieces join straight into one Cookie header.
-							cookies += setCookies[index].Remove(setCookies[index].IndexOf(";") + 2);
+							cookies += setCookies[index].Contains(";") ? setCookies[index].Remove(setCookies[index].IndexOf(";") + 2) : setCookies[index] + "; ";
 						}
 					}
 				} catch (Exception) {
@@ -478,7 +478,7 @@ namespace sendspace
 				string fileName = Uri.UnescapeDataString(linkUri.Segments[linkUri.Segments.Length - 1]);
 				objHost.set_Filename(fileName, mtab);
 				objHost.set_cookies(cookies, mtab);
-				objHost.set_directLink(link, "GET", mtab);
+				objHost.set_directLink(HttpUtility.HtmlDecode(link), "GET", mtab);
 				objHost.start_download_directLink(3, mtab);
 			} catch (ThreadAbortException) {
 				return;

@@ -6,6 +6,7 @@ using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
+using System.Net;
 
 namespace Sites
 {
@@ -51,7 +52,7 @@ namespace Sites
             }
             return Response.Page($@"<html><head><title>{entry.Name} - Share-Rapid</title></head><body>
 <p>Velikost: <strong>{KiloBytes(entry.Size)}</strong></p>
-{(account == null ? "<p>Pro stažení se přihlaste.</p>" : $@"<a href=""/stahuj/{entry.Id}/{entry.Name}"" title=""stahnout"">Stáhnout</a>")}</body></html>");
+{(account == null ? "<p>Pro stažení se přihlaste.</p>" : $@"<a href=""/stahuj/{entry.Id}/{WebUtility.HtmlEncode(entry.Name)}"" title=""stahnout"">Stáhnout</a>")}</body></html>");
         }
     }
 }

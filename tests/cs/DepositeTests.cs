@@ -96,6 +96,12 @@ public class DepositeTests
         Assert.Contains("FailedDwnlLink True", hooked.Calls);
         Assert.EndsWith("photos.rar", hooked.SavedFile);
         slow.Join();
+        // Without a list the host is asked to load the link again.
+        var single = NewHost(server, new HookedHost());
+        single.BeforeDownload = () => { if (slow.ThreadState == ThreadState.Stopped) slow = StartSlowDownload(server, server.Ports[0], Link, "depositfiles.com"); };
+        single.Run(Link);
+        Assert.Equal("reload 0", single.Calls[single.Calls.IndexOf("FailedDwnlLink True") - 1]);
+        slow.Join();
         server.Stop();
     }
 }

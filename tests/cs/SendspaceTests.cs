@@ -1,4 +1,5 @@
 using System.Linq;
+using Sites;
 using Xunit;
 using static Harness;
 
@@ -13,6 +14,17 @@ public class SendspaceTests
         var host = NewHost(server);
         AssertSaved(server, host, Link, "sendspace.com", "s5x");
         Assert.Contains(host.Calls, c => c.StartsWith("set_cookies SID=") && c.EndsWith("; OAGEO=SK; "));
+        server.Stop();
+    }
+
+    [Fact]
+    public void LinkWithAccentsAndEntitiesIsDecoded()
+    {
+        var server = StartServer();
+        server.Files.Add(new FileEntry { Site = "sendspace.com", Id = "s6", Name = "přednáška&co.ppt", Size = 3000 });
+        var host = NewHost(server);
+        AssertSaved(server, host, "http://www.sendspace.com/file/s6", "sendspace.com", "s6");
+        Assert.Contains(host.Calls, c => c.StartsWith("set_directLink GET http://fs12.sendspace.com/dl/") && c.EndsWith("/s6/přednáška&co.ppt"));
         server.Stop();
     }
 

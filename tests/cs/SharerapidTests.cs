@@ -1,5 +1,6 @@
 using System.IO;
 using System.Linq;
+using Sites;
 using Xunit;
 using static Harness;
 
@@ -18,9 +19,24 @@ public class SharerapidTests
         Assert.Contains("listbox -1 Kredit: 150 KB", host.Calls);
         Assert.Contains("listbox -1 Do další hodiny můžete stáhnout ještě: 10 souborů", host.Calls);
         Assert.Equal(server.Find("share-rapid.com", "3301").Content(), File.ReadAllBytes(host.SavedFile));
+        Assert.Contains(server.Seen, s => s.EndsWith("POST https://share-rapid.com/prihlaseni/"));
         Assert.True(host.Run("http://e-stahuj.cz/soubor/3301/song.mp3"));
         Assert.Contains("listbox -1 Kredit: 90 KB", host.Calls);
         Assert.Equal(30, server.Accounts.Single(a => a.Name == "karel").Credit);
+        server.Stop();
+    }
+
+    [Fact]
+    public void ReservedCharactersOfPasswordAndLinkArriveIntact()
+    {
+        var server = StartServer();
+        server.Accounts.Add(new Account { Site = "share-rapid.com", Name = "eva", Password = "a&b+c%d", Credit = 150 });
+        server.Files.Add(new FileEntry { Site = "share-rapid.com", Id = "3302", Name = "rock&roll.mp3", Size = 2000 });
+        var host = NewHost(server);
+        host.User = "eva";
+        host.Pass = "a&b+c%d";
+        AssertSaved(server, host, "http://share-rapid.com/soubor/3302/rock.mp3", "share-rapid.com", "3302");
+        Assert.Contains("set_directLink GET https://share-rapid.com/stahuj/3302/rock&roll.mp3", host.Calls);
         server.Stop();
     }
 

@@ -29,6 +29,10 @@ Public Class DataupTests
         server.Seen.Clear()
         Assert.True(host.Run("http://dataup.de/12345/file.zip"))
         Assert.True(AllOn(server, server.Ports(0)))
+        host.ProxyList.Clear()
+        host.ProxyList.Add("127.0.0.1")
+        Assert.False(host.Run("http://dataup.de/12345/file.zip"))
+        Assert.Equal("errorInPlugin", host.Calls.Last())
         server.Stop()
     End Sub
 End Class

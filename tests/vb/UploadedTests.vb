@@ -26,6 +26,16 @@ Public Class UploadedTests
     End Sub
 
     <Fact>
+    Public Sub ProxyEntryWithoutPortIsAPluginError()
+        Dim server = StartServer()
+        Dim host = NewHost(server)
+        host.ProxyList.Add("127.0.0.1")
+        Assert.False(host.Run("http://ul.to/ab12cd"))
+        Assert.Equal("errorInPlugin", host.Calls.Last())
+        server.Stop()
+    End Sub
+
+    <Fact>
     Public Sub ProxiesCarryTheRequests()
         Harness.ProxiesCarryTheRequests(StartServer(), "http://uploaded.to/file/ab12cd")
     End Sub
