@@ -423,10 +423,10 @@ namespace uploading
 						{
 							// The loop breaks after index 0, so only the first Set-Cookie value is
 							// kept. Taking up to IndexOf(";") + 2 keeps the "; " separator, so
-							// "a=1; path=/" gives "a=1; ". A value with no ';' keeps just its
-							// first character. A response with no Set-Cookie leaves values null,
-							// and the outer catch reports it.
-							text5 += values[num3].Substring(0, values[num3].IndexOf(";") + 2);
+							// "a=1; path=/" gives "a=1; ". A value with no ';' is kept whole and
+							// given the separator. A response with no Set-Cookie leaves values
+							// null, and the outer catch reports it.
+							text5 += values[num3].Contains(";") ? values[num3].Substring(0, values[num3].IndexOf(";") + 2) : values[num3] + "; ";
 							if (num3 == 0)
 							{
 								break;
@@ -460,7 +460,7 @@ namespace uploading
 						{
 							// This appends only the first new cookie to text5. Cookies from the
 							// first page stay in front.
-							text5 += values2[num3].Substring(0, values2[num3].IndexOf(";") + 2);
+							text5 += values2[num3].Contains(";") ? values2[num3].Substring(0, values2[num3].IndexOf(";") + 2) : values2[num3] + "; ";
 							if (num3 == 0)
 							{
 								break;

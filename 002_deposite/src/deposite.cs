@@ -315,8 +315,8 @@ namespace deposite
                         // Keeps each Set-Cookie value up to its first ";" plus one more character,
                         // which is normally the space. For example, "a=1; path=/" becomes "a=1; ",
                         // so the joined values form a "k=v; k=v; " cookie string. A value with no
-                        // ";" gives IndexOf -1, so Remove(1) keeps only its first character.
-                        str = string.Concat(str, values[i].Remove(checked(checked(values[i].IndexOf(";", StringComparison.CurrentCulture) + 1) + 1)));
+                        // ";" is kept whole and given the separator.
+                        str = string.Concat(str, values[i].Contains(";") ? values[i].Remove(checked(checked(values[i].IndexOf(";", StringComparison.CurrentCulture) + 1) + 1)) : values[i] + "; ");
                     }
                 }
                 catch (Exception exception)

@@ -583,10 +583,10 @@ Public Class rapidshare
             pom = ""
             Try
                 ' Keeps only the first Set-Cookie header up to and including its first ";", which
-                ' is the name=value pair. If there is no such header, pom stays empty, and the
-                ' empty cookie is still sent and handed to the host.
+                ' is the name=value pair; one with no ";" is kept whole. If there is no such header,
+                ' pom stays empty, and the empty cookie is still sent and handed to the host.
                 pom = wc.ResponseHeaders.GetValues("set-cookie")(0).ToString
-                pom = pom.Remove(pom.IndexOf(";") + 1)
+                If pom.Contains(";") Then pom = pom.Remove(pom.IndexOf(";") + 1)
                 wc.Headers.Set(HttpRequestHeader.Cookie, pom)
             Catch ex As Exception
 
