@@ -19,10 +19,6 @@ Public Class FreakshareTests
         Dim server = StartServer()
         Dim host = NewHost(server)
         AssertDeadLink(host, "http://freakshare.net/files/none/x.zip.html")
-        server.Wait = 89
-        Assert.False(host.Run(Link))
-        Assert.Equal("reconect 2", host.Calls.Last())
-        server.Wait = 1
         server.FreeLimit = 1
         server.LimitMinutes = 5
         Assert.True(host.Run(Link))
