@@ -410,13 +410,14 @@ namespace deposite
                     num = str4.IndexOf("http", num1, StringComparison.CurrentCulture);
                     num1 = str4.ToLower().IndexOf("\"", num);
                     str1 = str4.Substring(num, checked(num1 - num));
-                    // The link is HTML-decoded both to build the Uri, whose last path segment is
-                    // the file name, and for set_directLink.
-                    Uri uri = new Uri(HttpUtility.HtmlDecode(str1));
+                    // The link is HTML-decoded once, for the Uri, whose last path segment is the
+                    // file name, and for set_directLink.
+                    str1 = HttpUtility.HtmlDecode(str1);
+                    Uri uri = new Uri(str1);
                     string str7 = Uri.UnescapeDataString(uri.Segments[checked((int)uri.Segments.Length - 1)]);
                     this.objHost.set_Filename(str7, this.mtab);
                     this.objHost.set_cookies(str, this.mtab);
-                    this.objHost.set_directLink(HttpUtility.HtmlDecode(str1), "GET", this.mtab);
+                    this.objHost.set_directLink(str1, "GET", this.mtab);
                     this.objHost.start_download_directLink(2, this.mtab);
                 }
                 else

@@ -213,7 +213,8 @@ namespace sharerapid
                     }
                 }
 
-                Uri newPath = new Uri(HttpUtility.HtmlDecode(downlink));
+                downlink = HttpUtility.HtmlDecode(downlink);
+                Uri newPath = new Uri(downlink);
                 // The file name is the last path segment, percent-decoded. Example:
                 // ".../a%20b.zip" gives "a b.zip".
                 string newfilename = Uri.UnescapeDataString(newPath.Segments[newPath.Segments.Length - 1]);
@@ -222,7 +223,7 @@ namespace sharerapid
                 // The session cookie is passed on so the host's own download is made as the
                 // logged-in user.
                 objHost.set_cookies(cookie, mtab);
-                objHost.set_directLink(HttpUtility.HtmlDecode(downlink), "GET", mtab);
+                objHost.set_directLink(downlink, "GET", mtab);
                 objHost.start_download_directLink(2, mtab);
             }
             catch (System.Threading.ThreadAbortException ex)

@@ -472,13 +472,14 @@ namespace sendspace
 				start = page.ToLower().IndexOf("href") + 6;
 				end = page.IndexOf("\"", start);
 				link = page.Substring(start, end - start);
-				Uri linkUri = new Uri(HttpUtility.HtmlDecode(link));
+				link = HttpUtility.HtmlDecode(link);
+				Uri linkUri = new Uri(link);
 				// The file name is the last path segment of the decoded link, with percent-escapes
 				// undone.
 				string fileName = Uri.UnescapeDataString(linkUri.Segments[linkUri.Segments.Length - 1]);
 				objHost.set_Filename(fileName, mtab);
 				objHost.set_cookies(cookies, mtab);
-				objHost.set_directLink(HttpUtility.HtmlDecode(link), "GET", mtab);
+				objHost.set_directLink(link, "GET", mtab);
 				objHost.start_download_directLink(3, mtab);
 			} catch (ThreadAbortException) {
 				return;

@@ -88,9 +88,10 @@ public class DepositeTests
         Assert.Contains("changeProxylist", host.Calls);
         slow.Join();
         // The download starts between the page and the direct link.
+        void StartSlowWhenIdle() { if (slow.ThreadState == ThreadState.Stopped) slow = StartSlowDownload(server, server.Ports[0], Link, "depositfiles.com"); }
         var hooked = NewHost(server, new HookedHost());
         hooked.ProxyList.AddRange(new[] { busy, free });
-        hooked.BeforeDownload = () => { if (slow.ThreadState == ThreadState.Stopped) slow = StartSlowDownload(server, server.Ports[0], Link, "depositfiles.com"); };
+        hooked.BeforeDownload = StartSlowWhenIdle;
         Assert.True(hooked.Run(Link));
         Assert.Contains("toolstrip -1 You are already downloading a file!", hooked.Calls);
         Assert.Contains("FailedDwnlLink True", hooked.Calls);
@@ -98,7 +99,7 @@ public class DepositeTests
         slow.Join();
         // Without a list the host is asked to load the link again.
         var single = NewHost(server, new HookedHost());
-        single.BeforeDownload = () => { if (slow.ThreadState == ThreadState.Stopped) slow = StartSlowDownload(server, server.Ports[0], Link, "depositfiles.com"); };
+        single.BeforeDownload = StartSlowWhenIdle;
         single.Run(Link);
         Assert.Equal("reload 0", single.Calls[single.Calls.IndexOf("FailedDwnlLink True") - 1]);
         slow.Join();
