@@ -8,7 +8,7 @@ using System.Web;
 
 namespace deposite
 {
-    public partial class deposite : Interfaces.Iplugin
+    public class deposite : Interfaces.Iplugin
     {
         private Interfaces.Ihost objHost;
         private string mnick_dvk;
@@ -35,9 +35,12 @@ namespace deposite
         {
         }
 
-        public string get_supportedServers()
+        public string supportedServers
         {
-            return "depositfiles.com";
+            get
+            {
+                return "depositfiles.com";
+            }
         }
 
         public void Initialize(Interfaces.Ihost Host)
@@ -45,191 +48,230 @@ namespace deposite
             this.objHost = Host;
         }
 
-        public string get_Nick_Dvk()
+        public string Nick_Dvk
         {
-            return this.mnick_dvk;
+            get
+            {
+                return this.mnick_dvk;
+            }
+            set
+            {
+                this.mnick_dvk = value;
+            }
         }
 
-        public void set_Nick_Dvk(string value)
+        public bool ocr
         {
-            this.mnick_dvk = value;
+            get
+            {
+                return this.mocr;
+            }
+            set
+            {
+                this.mocr = value;
+            }
         }
 
-        public bool get_ocr()
+        public bool ocr_dvk
         {
-            return this.mocr;
+            get
+            {
+                return this.mocr_dvk;
+            }
+            set
+            {
+                this.mocr_dvk = value;
+            }
         }
 
-        public void set_ocr(bool value)
+        public bool ocr_manual
         {
-            this.mocr = value;
+            get
+            {
+                return this.mocr_manual;
+            }
+            set
+            {
+                this.mocr_manual = value;
+            }
         }
 
-        public bool get_ocr_dvk()
+        public int ocr_pokus
         {
-            return this.mocr_dvk;
+            get
+            {
+                return this.mocrpokus;
+            }
+            set
+            {
+                this.mocrpokus = value;
+            }
         }
 
-        public void set_ocr_dvk(bool value)
+        public string PA_heslo
         {
-            this.mocr_dvk = value;
+            get
+            {
+                return this.mpa_heslo;
+            }
+            set
+            {
+                this.mpa_heslo = value;
+            }
         }
 
-        public bool get_ocr_manual()
+        public string PA_meno
         {
-            return this.mocr_manual;
+            get
+            {
+                return this.mpa_meno;
+            }
+            set
+            {
+                this.mpa_meno = value;
+            }
         }
 
-        public void set_ocr_manual(bool value)
+        public string Pass_dvk
         {
-            this.mocr_manual = value;
+            get
+            {
+                return this.mpass_dvk;
+            }
+            set
+            {
+                this.mpass_dvk = value;
+            }
         }
 
-        public int get_ocr_pokus()
+        public int Points_dvk
         {
-            return this.mocrpokus;
+            get
+            {
+                return this.mpoints_dvk;
+            }
+            set
+            {
+                this.mpoints_dvk = value;
+            }
         }
 
-        public void set_ocr_pokus(int value)
+        public string proxy_heslo
         {
-            this.mocrpokus = value;
+            get
+            {
+                return this.mproxy_heslo;
+            }
+            set
+            {
+                this.mproxy_heslo = value;
+            }
         }
 
-        public string get_PA_heslo()
+        public bool proxy_list_use
         {
-            return this.mpa_heslo;
+            get
+            {
+                return this.mproxy_list;
+            }
+            set
+            {
+                this.mproxy_list = value;
+            }
         }
 
-        public void set_PA_heslo(string value)
+        public string proxy_meno
         {
-            this.mpa_heslo = value;
+            get
+            {
+                return this.mproxy_meno;
+            }
+            set
+            {
+                this.mproxy_meno = value;
+            }
         }
 
-        public string get_PA_meno()
+        public int proxy_port
         {
-            return this.mpa_meno;
+            get
+            {
+                return this.mproxy_port;
+            }
+            set
+            {
+                this.mproxy_port = value;
+            }
         }
 
-        public void set_PA_meno(string value)
+        public string proxy_url
         {
-            this.mpa_meno = value;
+            get
+            {
+                return this.mproxy_url;
+            }
+            set
+            {
+                this.mproxy_url = value;
+            }
         }
 
-        public string get_Pass_dvk()
+        public bool proxy_use
         {
-            return this.mpass_dvk;
+            get
+            {
+                return this.mproxy;
+            }
+            set
+            {
+                this.mproxy = value;
+            }
         }
 
-        public void set_Pass_dvk(string value)
+        public object special
         {
-            this.mpass_dvk = value;
+            get
+            {
+                return this.mspecial;
+            }
+            set
+            {
+                // Stores the value's string form, so special always returns a string or null. A
+                // null argument throws here.
+                this.mspecial = value.ToString();
+            }
         }
 
-        public int get_Points_dvk()
+        public int tab
         {
-            return this.mpoints_dvk;
+            set
+            {
+                this.mtab = value;
+            }
         }
 
-        public void set_Points_dvk(int value)
+        public string url
         {
-            this.mpoints_dvk = value;
+            get
+            {
+                return this.murl;
+            }
+            set
+            {
+                this.murl = value;
+            }
         }
 
-        public string get_proxy_heslo()
+        public string UsrAgnt
         {
-            return this.mproxy_heslo;
-        }
-
-        public void set_proxy_heslo(string value)
-        {
-            this.mproxy_heslo = value;
-        }
-
-        public bool get_proxy_list_use()
-        {
-            return this.mproxy_list;
-        }
-
-        public void set_proxy_list_use(bool value)
-        {
-            this.mproxy_list = value;
-        }
-
-        public string get_proxy_meno()
-        {
-            return this.mproxy_meno;
-        }
-
-        public void set_proxy_meno(string value)
-        {
-            this.mproxy_meno = value;
-        }
-
-        public int get_proxy_port()
-        {
-            return this.mproxy_port;
-        }
-
-        public void set_proxy_port(int value)
-        {
-            this.mproxy_port = value;
-        }
-
-        public string get_proxy_url()
-        {
-            return this.mproxy_url;
-        }
-
-        public void set_proxy_url(string value)
-        {
-            this.mproxy_url = value;
-        }
-
-        public bool get_proxy_use()
-        {
-            return this.mproxy;
-        }
-
-        public void set_proxy_use(bool value)
-        {
-            this.mproxy = value;
-        }
-
-        public object get_special()
-        {
-            return this.mspecial;
-        }
-
-        public void set_special(object value)
-        {
-            // Stores the value's string form, so get_special always returns a string or null. A
-            // null argument throws here.
-            this.mspecial = value.ToString();
-        }
-
-        public void set_tab(int value)
-        {
-            this.mtab = value;
-        }
-
-        public string get_url()
-        {
-            return this.murl;
-        }
-
-        public void set_url(string value)
-        {
-            this.murl = value;
-        }
-
-        public string get_UsrAgnt()
-        {
-            return this.mUsrAgnt;
-        }
-
-        public void set_UsrAgnt(string value)
-        {
-            this.mUsrAgnt = value;
+            get
+            {
+                return this.mUsrAgnt;
+            }
+            set
+            {
+                this.mUsrAgnt = value;
+            }
         }
 
         private void startDownload()
@@ -301,7 +343,7 @@ namespace deposite
                 }
                 webClient.Proxy = webProxy;
                 this.objHost.send_text_to_listbox(this.murl, 44, this.mtab);
-                string str4 = webClient.DownloadString(this.get_url());
+                string str4 = webClient.DownloadString(this.url);
                 try
                 {
                     // GetValues returns null when no Set-Cookie header was sent. values.Length

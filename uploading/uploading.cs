@@ -4,222 +4,263 @@ using System;
 
 namespace uploading
 {
-	public partial class uploading : Interfaces.Iplugin
+	public class uploading : Interfaces.Iplugin
 	{
 		
-			public string get_supportedServers()
+		public string supportedServers
+		{
+			get
 			{
 				return "uploading.com";
 			}
+		}
 
 		public void Initialize(Interfaces.Ihost Host)
 		{
 			objHost = Host;
 		}
 		
-			public string get_Nick_Dvk()
+		public string Nick_Dvk
+		{
+			get
 			{
 				return mnick_dvk;
 			}
-
-			public void set_Nick_Dvk(string value)
+			set
 			{
 				mnick_dvk = value;
 			}
+		}
 		
 		
-			public bool get_ocr()
+		public bool ocr
+		{
+			get
 			{
 				return mocr;
 			}
-
-			public void set_ocr(bool value)
+			set
 			{
 				mocr = value;
 			}
+		}
 		
 		
-			public bool get_ocr_dvk()
+		public bool ocr_dvk
+		{
+			get
 			{
 				return mocr_dvk;
 			}
-
-			public void set_ocr_dvk(bool value)
+			set
 			{
 				mocr_dvk = value;
 			}
+		}
 		
 		
-			public bool get_ocr_manual()
+		public bool ocr_manual
+		{
+			get
 			{
 				return mocr_manual;
 			}
-
-			public void set_ocr_manual(bool value)
+			set
 			{
 				mocr_manual = value;
 			}
+		}
 		
 		
-			public int get_ocr_pokus()
+		public int ocr_pokus
+		{
+			get
 			{
 				return mocrpokus;
 			}
-
-			public void set_ocr_pokus(int value)
+			set
 			{
 				mocrpokus = value;
 			}
+		}
 		
 		
-			public string get_PA_heslo()
+		public string PA_heslo
+		{
+			get
 			{
 				return mpa_heslo;
 			}
-
-			public void set_PA_heslo(string value)
+			set
 			{
 				mpa_heslo = value;
 			}
+		}
 		
 		
-			public string get_PA_meno()
+		public string PA_meno
+		{
+			get
 			{
 				return mpa_meno;
 			}
-
-			public void set_PA_meno(string value)
+			set
 			{
 				mpa_meno = value;
 			}
+		}
 		
 		
-			public string get_Pass_dvk()
+		public string Pass_dvk
+		{
+			get
 			{
 				return mpass_dvk;
 			}
-
-			public void set_Pass_dvk(string value)
+			set
 			{
 				mpass_dvk = value;
 			}
+		}
 		
 		
-			public int get_Points_dvk()
+		public int Points_dvk
+		{
+			get
 			{
 				return mpoints_dvk;
 			}
-
-			public void set_Points_dvk(int value)
+			set
 			{
 				mpoints_dvk = value;
 			}
+		}
 		
 		
-			public string get_proxy_heslo()
+		public string proxy_heslo
+		{
+			get
 			{
 				return mproxy_heslo;
 			}
-
-			public void set_proxy_heslo(string value)
+			set
 			{
 				mproxy_heslo = value;
 			}
+		}
 		
 		
-			public bool get_proxy_list_use()
+		public bool proxy_list_use
+		{
+			get
 			{
 				return mproxy_list;
 			}
-
-			public void set_proxy_list_use(bool value)
+			set
 			{
 				mproxy_list = value;
 			}
+		}
 		
 		
-			public string get_proxy_meno()
+		public string proxy_meno
+		{
+			get
 			{
 				return mproxy_meno;
 			}
-
-			public void set_proxy_meno(string value)
+			set
 			{
 				mproxy_meno = value;
 			}
+		}
 		
 		
-			public int get_proxy_port()
+		public int proxy_port
+		{
+			get
 			{
 				return mproxy_port;
 			}
-
-			public void set_proxy_port(int value)
+			set
 			{
 				mproxy_port = value;
 			}
+		}
 		
 		
-			public string get_proxy_url()
+		public string proxy_url
+		{
+			get
 			{
 				return mproxy_url;
 			}
-
-			public void set_proxy_url(string value)
+			set
 			{
 				mproxy_url = value;
 			}
+		}
 		
 		
-			public bool get_proxy_use()
+		public bool proxy_use
+		{
+			get
 			{
 				return mproxy;
 			}
-
-			public void set_proxy_use(bool value)
+			set
 			{
 				mproxy = value;
 			}
+		}
 		
 		
-			public object get_special()
+		public object special
+		{
+			get
 			{
 				return mspecial;
 			}
-
-			public void set_special(object value)
+			set
 			{
 				// A null value throws NullReferenceException here.
 				mspecial = value.ToString();
 			}
-		
-		
-			public void set_tab(int value)
+		}
+
+		public int tab
+		{
+			set
 			{
 				mtab = value;
 			}
+		}
 		
 		
-			public string get_url()
+		public string url
+		{
+			get
 			{
 				return murl;
 			}
-
-			public void set_url(string value)
+			set
 			{
 				murl = value;
 			}
+		}
 		
 		
-			public string get_UsrAgnt()
+		public string UsrAgnt
+		{
+			get
 			{
 				return mUsrAgnt;
 			}
-
-			public void set_UsrAgnt(string value)
+			set
 			{
 				mUsrAgnt = value;
 			}
+		}
 		
 		private Interfaces.Ihost objHost;
 		private string mnick_dvk;
