@@ -1,6 +1,8 @@
-using System.Threading;
-using Microsoft.VisualBasic.CompilerServices;
 using System;
+using System.Net;
+using System.Threading;
+using System.Web;
+using Microsoft.VisualBasic.CompilerServices;
 
 namespace uploading
 {
@@ -303,33 +305,33 @@ namespace uploading
 
 		private void getinfo()
 		{
-			global::System.Net.WebClient webClient = new global::System.Net.WebClient();
+			WebClient webClient = new WebClient();
 			Thread.Sleep(50);
 			checked
 			{
 				try
 				{
-					webClient.Headers.Set(global::System.Net.HttpRequestHeader.UserAgent, mUsrAgnt);
-					webClient.Headers.Set(global::System.Net.HttpRequestHeader.Accept, "*/*");
-					webClient.Headers.Set(global::System.Net.HttpRequestHeader.AcceptLanguage, "en-us;q=0.5,en;q=0.3");
-					string text = webClient.DownloadString(murl);
-					int num = text.IndexOf("File download");
-					// If "<h2>" is missing, IndexOf gives -1 and num becomes 3. Substring then
+					webClient.Headers.Set(HttpRequestHeader.UserAgent, mUsrAgnt);
+					webClient.Headers.Set(HttpRequestHeader.Accept, "*/*");
+					webClient.Headers.Set(HttpRequestHeader.AcceptLanguage, "en-us;q=0.5,en;q=0.3");
+					string page = webClient.DownloadString(murl);
+					int start = page.IndexOf("File download");
+					// If "<h2>" is missing, IndexOf gives -1 and start becomes 3. Substring then
 					// reads the wrong text or throws, and any failure in getinfo is swallowed
 					// without a message.
-					num = text.IndexOf("<h2>", num) + 4;
-					int num2 = text.IndexOf("<", num);
-					string nameFromUrl_and_FixName = text.Substring(num, num2 - num);
+					start = page.IndexOf("<h2>", start) + 4;
+					int end = page.IndexOf("<", start);
+					string fileName = page.Substring(start, end - start);
 					// The name is HTML-decoded first and then URL-unescaped.
-					nameFromUrl_and_FixName = global::System.Uri.UnescapeDataString(global::System.Web.HttpUtility.HtmlDecode(nameFromUrl_and_FixName)).Trim();
-					objHost.set_Filename(nameFromUrl_and_FixName, mtab);
-					num = text.IndexOf("Size:", num);
-					num = text.IndexOf(">", num) + 1;
-					num2 = text.IndexOf("<", num);
-					string text2 = text.Substring(num, num2 - num).Trim();
-					objHost.set_velkostSubora(text2, mtab);
+					fileName = Uri.UnescapeDataString(HttpUtility.HtmlDecode(fileName)).Trim();
+					objHost.set_Filename(fileName, mtab);
+					start = page.IndexOf("Size:", start);
+					start = page.IndexOf(">", start) + 1;
+					end = page.IndexOf("<", start);
+					string size = page.Substring(start, end - start).Trim();
+					objHost.set_velkostSubora(size, mtab);
 				}
-				catch (global::System.Exception)
+				catch (Exception)
 				{
 				}
 				finally
@@ -340,100 +342,63 @@ namespace uploading
 		}
 		private void upload()
 		{
-			object[] array = new object[2 + 1];
-			// Every host message in upload targets the tab stored in this slot.
-			array[2] = mtab;
-		
-			global::System.Net.WebClient webClient = new global::System.Net.WebClient();
+			WebClient webClient = new WebClient();
 			checked
 			{
 				try
 				{
-					webClient.Headers.Set(global::System.Net.HttpRequestHeader.UserAgent, mUsrAgnt);
-					webClient.Headers.Set(global::System.Net.HttpRequestHeader.Accept, "text/html,application/xhtml+xml,application/xml;q=0.9,*/*;q=0.8");
-					webClient.Headers.Set(global::System.Net.HttpRequestHeader.AcceptLanguage, "en;");
-					global::System.Net.WebProxy webProxy = new global::System.Net.WebProxy();
+					webClient.Headers.Set(HttpRequestHeader.UserAgent, mUsrAgnt);
+					webClient.Headers.Set(HttpRequestHeader.Accept, "text/html,application/xhtml+xml,application/xml;q=0.9,*/*;q=0.8");
+					webClient.Headers.Set(HttpRequestHeader.AcceptLanguage, "en;");
+					WebProxy webProxy = new WebProxy();
 					if (mproxy_list)
 					{
 						// The proxy entry is either "user:pass@host:port" or "host:port". A
 						// missing port or password throws IndexOutOfRangeException, and the outer
 						// catch reports it.
-						string text = objHost.get_value(4, mtab).ToString();
+						string proxyEntry = objHost.get_value(4, mtab).ToString();
 						
-						string[] array2;
-						if (text.Contains("@"))
+						string[] hostPort;
+						if (proxyEntry.Contains("@"))
 						{
-							array2 = text.Split(new char[]
-							{
-								'@'
-							});
-							string[] array3 = array2[0].Split(new char[]
-							{
-								':'
-							});
-							string[] array4 = array2[1].Split(new char[]
-							{
-								':'
-							});
-							webProxy = new global::System.Net.WebProxy(array4[0], Conversions.ToInteger(array4[1]));
-							webProxy.Credentials = new global::System.Net.NetworkCredential(array3[0], array3[1]);
-							array2 = array4;
+							string[] parts = proxyEntry.Split('@');
+							string[] credentials = parts[0].Split(':');
+							hostPort = parts[1].Split(':');
+							webProxy = new WebProxy(hostPort[0], Conversions.ToInteger(hostPort[1]));
+							webProxy.Credentials = new NetworkCredential(credentials[0], credentials[1]);
 						}
 						else
 						{
-							array2 = text.Split(new char[]
-							{
-								':'
-							});
-							webProxy = new global::System.Net.WebProxy(array2[0], Conversions.ToInteger(array2[1]));
+							hostPort = proxyEntry.Split(':');
+							webProxy = new WebProxy(hostPort[0], Conversions.ToInteger(hostPort[1]));
 							webProxy.UseDefaultCredentials = true;
 						}
-						// Slot 0 holds the message, slot 1 the message code (-1 here), and slot 2
-						// the tab set at 380.
-						array[0] = string.Concat(new string[]
-						{
-							"proxy: ",
-							array2[0],
-							" : ",
-							array2[1]
-						});
-						array[1] = -1;
-						objHost.send_text_to_listbox(Conversions.ToString(array[0]), Conversions.ToInteger(array[1]), Conversions.ToInteger(array[2]));
+						objHost.send_text_to_listbox("proxy: " + hostPort[0] + " : " + hostPort[1], -1, mtab);
 					}
 					else if (mproxy)
 					{
-						webProxy = new global::System.Net.WebProxy(mproxy_url, mproxy_port);
+						webProxy = new WebProxy(mproxy_url, mproxy_port);
 						// VB string comparison treats null as "", so a null or empty user name
 						// falls back to default credentials.
-						if (!Operators.CompareString(mproxy_meno, "", false).Equals(0))
+						if (Operators.CompareString(mproxy_meno, "", false) != 0)
 						{
-							webProxy.Credentials = new global::System.Net.NetworkCredential(mproxy_meno, mproxy_heslo);
+							webProxy.Credentials = new NetworkCredential(mproxy_meno, mproxy_heslo);
 						}
 						else
 						{
 							webProxy.UseDefaultCredentials = true;
 						}
-						array[0] = string.Concat(new string[]
-						{
-							"proxy: ",
-							mproxy_url,
-							" : ",
-							Conversions.ToString(mproxy_port)
-						});
-						array[1] = -1;
-						objHost.send_text_to_listbox(Conversions.ToString(array[0]), Conversions.ToInteger(array[1]), Conversions.ToInteger(array[2]));
+						objHost.send_text_to_listbox("proxy: " + mproxy_url + " : " + Conversions.ToString(mproxy_port), -1, mtab);
 					}
 					// When neither proxy option is set, an empty WebProxy is assigned.
 					webClient.Proxy = webProxy;
-					string text2 = murl;
-					global::System.Uri uri = new global::System.Uri(text2);
-					array[0] = murl;
-					array[1] = 44;
-					objHost.send_text_to_toolstrip(Conversions.ToString(array[0]), Conversions.ToInteger(array[1]), Conversions.ToInteger(array[2]));
-					string text3 = webClient.DownloadString(text2);
+					string link = murl;
+					Uri uri = new Uri(link);
+					objHost.send_text_to_toolstrip(murl, 44, mtab);
+					string page = webClient.DownloadString(link);
 					// For a missing file the link is marked red and the host moves to the next
 					// link. No error is raised.
-					if (text3.Contains("Requested file not found"))
+					if (page.Contains("Requested file not found"))
 					{
 						objHost.send_text_to_listbox("", 45, mtab);
 						objHost.set_linkToRed(mtab, 0);
@@ -441,25 +406,25 @@ namespace uploading
 					}
 					else
 					{
-						int num;
-						int num2;
+						int start;
+						int end;
 						try
 						{
 							// A name that cannot be parsed is ignored, so the download still goes
 							// ahead without it.
-							num = text3.IndexOf("File download");
-							num = text3.IndexOf("<h2>", num) + 4;
-							num2 = text3.IndexOf("<", num);
-							string text4 = text3.Substring(num, num2 - num).Trim();
-							text4 = global::System.Uri.UnescapeDataString(global::System.Web.HttpUtility.HtmlDecode(text4));
-							objHost.set_Filename(text4, mtab);
+							start = page.IndexOf("File download");
+							start = page.IndexOf("<h2>", start) + 4;
+							end = page.IndexOf("<", start);
+							string fileName = page.Substring(start, end - start).Trim();
+							fileName = Uri.UnescapeDataString(HttpUtility.HtmlDecode(fileName));
+							objHost.set_Filename(fileName, mtab);
 						}
-						catch (global::System.Exception)
+						catch (Exception)
 						{
 						}
 						string[] values = webClient.ResponseHeaders.GetValues("set-cookie");
-						string text5 = "";
-						int num3 = 0;
+						string cookies = "";
+						int i = 0;
 						while (true)
 						{
 							// The loop breaks after index 0, so only the first Set-Cookie value is
@@ -467,71 +432,71 @@ namespace uploading
 							// "a=1; path=/" gives "a=1; ". A value with no ';' is kept whole and
 							// given the separator. A response with no Set-Cookie leaves values
 							// null, and the outer catch reports it.
-							text5 += values[num3].Contains(";") ? values[num3].Substring(0, values[num3].IndexOf(";") + 2) : values[num3] + "; ";
-							if (num3 == 0)
+							cookies += values[i].Contains(";") ? values[i].Substring(0, values[i].IndexOf(";") + 2) : values[i] + "; ";
+							if (i == 0)
 							{
 								break;
 							}
-							num3++;
+							i++;
 						}
-						webClient.Headers.Set(global::System.Net.HttpRequestHeader.Cookie, text5);
-						webClient.Headers.Set(global::System.Net.HttpRequestHeader.Referer, text2);
-						num = text3.IndexOf("downloadform");
+						webClient.Headers.Set(HttpRequestHeader.Cookie, cookies);
+						webClient.Headers.Set(HttpRequestHeader.Referer, link);
+						start = page.IndexOf("downloadform");
 						// This walks backwards from "downloadform" to the nearest "http", which is
 						// taken as the start of the form's action URL. If either string is
-						// missing, num drops below zero and Substring throws into the outer catch.
+						// missing, start drops below zero and Substring throws into the outer catch.
 						do
 						{
-							num--;
+							start--;
 						}
-						while (!Operators.CompareString(text3.Substring(num, 4), "http", false).Equals(0));
-						num2 = text3.IndexOf("\"", num);
-						text2 = text3.Substring(num, num2 - num).Trim();
-						num = text3.IndexOf("file_id", num);
-						num = text3.IndexOf("value", num);
-						num = text3.IndexOf("\"", num) + 1;
-						num2 = text3.IndexOf("\"", num);
-						string text6 = text3.Substring(num, num2 - num).Trim();
-						string text7 = "action=second_page&file_id=" + text6;
-						webClient.Headers.Set(global::System.Net.HttpRequestHeader.ContentType, "application/x-www-form-urlencoded");
-						text3 = webClient.UploadString(text2, text7);
+						while (Operators.CompareString(page.Substring(start, 4), "http", false) != 0);
+						end = page.IndexOf("\"", start);
+						link = page.Substring(start, end - start).Trim();
+						start = page.IndexOf("file_id", start);
+						start = page.IndexOf("value", start);
+						start = page.IndexOf("\"", start) + 1;
+						end = page.IndexOf("\"", start);
+						string fileId = page.Substring(start, end - start).Trim();
+						string postData = "action=second_page&file_id=" + fileId;
+						webClient.Headers.Set(HttpRequestHeader.ContentType, "application/x-www-form-urlencoded");
+						page = webClient.UploadString(link, postData);
 						string[] values2 = webClient.ResponseHeaders.GetValues("set-cookie");
-						num3 = 0;
+						i = 0;
 						while (true)
 						{
-							// This appends only the first new cookie to text5. Cookies from the
+							// This appends only the first new cookie to cookies. Cookies from the
 							// first page stay in front.
-							text5 += values2[num3].Contains(";") ? values2[num3].Substring(0, values2[num3].IndexOf(";") + 2) : values2[num3] + "; ";
-							if (num3 == 0)
+							cookies += values2[i].Contains(";") ? values2[i].Substring(0, values2[i].IndexOf(";") + 2) : values2[i] + "; ";
+							if (i == 0)
 							{
 								break;
 							}
-							num3++;
+							i++;
 						}
-						webClient.Headers.Set(global::System.Net.HttpRequestHeader.Cookie, text5);
-						num = text3.LastIndexOf("start_timer");
-						num = text3.IndexOf("(", num) + 1;
-						num2 = text3.IndexOf(")", num);
+						webClient.Headers.Set(HttpRequestHeader.Cookie, cookies);
+						start = page.LastIndexOf("start_timer");
+						start = page.IndexOf("(", start) + 1;
+						end = page.IndexOf(")", start);
 						// One second is added to the page's countdown, and pause sleeps x + 1
-						// times. A timer of 60 gives num7 = 61, which means 62 one-second sleeps,
-						// with the toolstrip counting 61 down to 0.
-						int num7 = Conversions.ToInteger(text3.Substring(num, num2 - num).Trim()) + 1;
-						objHost.set_Referer(text2, mtab);
+						// times. A timer of 60 gives waitSeconds = 61, which means 62 one-second
+						// sleeps, with the toolstrip counting 61 down to 0.
+						int waitSeconds = Conversions.ToInteger(page.Substring(start, end - start).Trim()) + 1;
+						objHost.set_Referer(link, mtab);
 						// The get_link request is sent only after the countdown, and it reuses the
 						// cookies and Referer set earlier.
-						pause(num7);
-						text3 = webClient.UploadString("http://uploading.com/files/get/?JsHttpRequest=-xml", "file_id=" + text6 + "&action=get_link&pass=");
-						num = text3.IndexOf("http");
-						num2 = text3.IndexOf("\"", num);
+						pause(waitSeconds);
+						page = webClient.UploadString("http://uploading.com/files/get/?JsHttpRequest=-xml", "file_id=" + fileId + "&action=get_link&pass=");
+						start = page.IndexOf("http");
+						end = page.IndexOf("\"", start);
 						// Backslashes are stripped because the response escapes slashes, for
 						// example "http:\/\/".
-						text2 = text3.Substring(num, num2 - num).Trim().Replace("\\", "");
+						link = page.Substring(start, end - start).Trim().Replace("\\", "");
 						// A response with no "http" already throws at Substring, so this branch
 						// handles only text that fails the prefix check.
-						if (text2.StartsWith("http"))
+						if (link.StartsWith("http"))
 						{
-							objHost.set_directLink(text2, "GET", mtab);
-							objHost.set_cookies(text5, mtab);
+							objHost.set_directLink(link, "GET", mtab);
+							objHost.set_cookies(cookies, mtab);
 							objHost.start_download_directLink(2, mtab);
 						}
 						else
@@ -541,19 +506,18 @@ namespace uploading
 						}
 					}
 				}
-				catch (global::System.Threading.ThreadAbortException)
+				catch (ThreadAbortException)
 				{
 				}
-				catch (global::System.Exception ex5)
+				catch (Exception ex)
 				{
-					global::System.Exception ex6 = ex5;
 					// Code 64 marks the failure on the toolstrip. The exception and inner
 					// exception messages then go to the listbox.
 					objHost.send_text_to_toolstrip("", 64, mtab);
-					objHost.send_text_to_listbox(ex6.Message.ToString(), -1, mtab);
-					if (ex6.InnerException != null)
+					objHost.send_text_to_listbox(ex.Message, -1, mtab);
+					if (ex.InnerException != null)
 					{
-						objHost.send_text_to_listbox(ex6.InnerException.Message.ToString(), -1, mtab);
+						objHost.send_text_to_listbox(ex.InnerException.Message, -1, mtab);
 					}
 					objHost.errorInPlugin(mtab);
 				}
@@ -567,23 +531,13 @@ namespace uploading
 		{
 			checked
 			{
-				int num = 0;
-				int num2 = x;
-				int num3 = num;
-				for (;;)
+				// The loop runs from 0 through x inclusive, so x = 0 still sleeps once.
+				// Because the block is checked, x = int.MaxValue would overflow i and
+				// throw.
+				for (int i = 0; i <= x; i++)
 				{
-					// The loop runs from 0 through x inclusive, so x = 0 still sleeps once.
-					// Because the block is checked, x = int.MaxValue would overflow num3 and
-					// throw.
-					int num4 = num3;
-					int num5 = num2;
-					if (num4 > num5)
-					{
-						break;
-					}
 					Thread.Sleep(1000);
-					objHost.send_text_to_toolstrip((x - num3).ToString(), 63, mtab);
-					num3++;
+					objHost.send_text_to_toolstrip((x - i).ToString(), 63, mtab);
 				}
 			}
 		}
