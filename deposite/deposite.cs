@@ -276,12 +276,12 @@ namespace deposite
 
         private void startDownload()
         {
-            string str;
-            int num;
-            int num1;
-            string str1;
+            string cookies;
+            int start;
+            int end;
+            string link;
             WebClient webClient = new WebClient();
-            str = "";
+            cookies = "";
             try
             {
                 // The client built at declaration is disposed and replaced inside the try. The
@@ -298,33 +298,27 @@ namespace deposite
                     // form splits once on "@" and then on ":" in each part. A password or host
                     // containing ":" or "@" would split wrongly, and a missing port makes the
                     // index or the integer conversion throw.
-                    str1 = Conversions.ToString(this.objHost.get_value(4, this.mtab));
-                    string[] strArrays2;
-                    if (str1.Contains("@"))
+                    string proxyEntry = Conversions.ToString(this.objHost.get_value(4, this.mtab));
+                    string[] hostPort;
+                    if (proxyEntry.Contains("@"))
                     {
-                        string[] strArrays = str1.Split(new char[] { '@' });
-                        string str2 = strArrays[0];
-                        char[] chrArray = new char[1];
-                        chrArray[0] = ':';
-                        string[] strArrays1 = str2.Split(chrArray);
-                        string str3 = strArrays[1];
-                        char[] chrArray1 = new char[1];
-                        chrArray1[0] = ':';
-                        strArrays2 = str3.Split(chrArray1);
-                        webProxy = new WebProxy(strArrays2[0], Conversions.ToInteger(strArrays2[1]))
+                        string[] parts = proxyEntry.Split('@');
+                        string[] credentials = parts[0].Split(':');
+                        hostPort = parts[1].Split(':');
+                        webProxy = new WebProxy(hostPort[0], Conversions.ToInteger(hostPort[1]))
                         {
-                            Credentials = new NetworkCredential(strArrays1[0], strArrays1[1])
+                            Credentials = new NetworkCredential(credentials[0], credentials[1])
                         };
                     }
                     else
                     {
-                        strArrays2 = str1.Split(new char[] { ':' });
-                        webProxy = new WebProxy(strArrays2[0], Conversions.ToInteger(strArrays2[1]))
+                        hostPort = proxyEntry.Split(':');
+                        webProxy = new WebProxy(hostPort[0], Conversions.ToInteger(hostPort[1]))
                         {
                             UseDefaultCredentials = true
                         };
                     }
-                    this.objHost.send_text_to_listbox(string.Concat("proxy: ", strArrays2[0], " : ", strArrays2[1]), -1, this.mtab);
+                    this.objHost.send_text_to_listbox(string.Concat("proxy: ", hostPort[0], " : ", hostPort[1]), -1, this.mtab);
                 }
                 else if (this.mproxy)
                 {
@@ -343,82 +337,75 @@ namespace deposite
                 }
                 webClient.Proxy = webProxy;
                 this.objHost.send_text_to_listbox(this.murl, 44, this.mtab);
-                string str4 = webClient.DownloadString(this.url);
+                string page = webClient.DownloadString(this.url);
                 try
                 {
                     // GetValues returns null when no Set-Cookie header was sent. values.Length
                     // then throws, and the catch sets the cookie string to null. A null Cookie
                     // header and null cookies are then passed on.
                     string[] values = webClient.ResponseHeaders.GetValues("Set-Cookie");
-                    int num2 = 0;
-                    int length = (int)values.Length - 1;
-                    for (int i = num2; i <= length; i = checked(i + 1))
+                    for (int i = 0; i < values.Length; i++)
                     {
                         // Keeps each Set-Cookie value up to its first ";" plus one more character,
                         // which is normally the space. For example, "a=1; path=/" becomes "a=1; ",
                         // so the joined values form a "k=v; k=v; " cookie string. A value with no
                         // ";" is kept whole and given the separator.
-                        str = string.Concat(str, values[i].Contains(";") ? values[i].Remove(checked(checked(values[i].IndexOf(";", StringComparison.CurrentCulture) + 1) + 1)) : values[i] + "; ");
+                        cookies = string.Concat(cookies, values[i].Contains(";") ? values[i].Remove(checked(values[i].IndexOf(";", StringComparison.CurrentCulture) + 1 + 1)) : values[i] + "; ");
                     }
                 }
-                catch (Exception exception)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(exception);
-                    Exception exception1 = exception;
-                    str = null;
-                    ProjectData.ClearProjectError();
+                    cookies = null;
                 }
                 // Cookies from the first page are attached before any later request, because the
                 // form POST below must run in the same session.
-                webClient.Headers.Set(HttpRequestHeader.Cookie, str);
+                webClient.Headers.Set(HttpRequestHeader.Cookie, cookies);
                 // The page checks run in a fixed order: removed file, busy slots, download limit,
                 // same IP already downloading, then the normal free path. Only the first match
                 // acts. The first two checks compare in lower case, and the limit and IP checks
                 // compare case-sensitively.
-                if (str4.ToLower().Contains("such file does not exist or it has been removed"))
+                if (page.ToLower().Contains("such file does not exist or it has been removed"))
                 {
                     this.objHost.send_text_to_toolstrip("", 136, this.mtab);
                     this.objHost.set_linkToRed(this.mtab, 0);
                     this.objHost.Next_Link(this.mtab);
                 }
-                else if (str4.ToLower().Contains("we are sorry, but all downloading slots for your country are busy."))
+                else if (page.ToLower().Contains("we are sorry, but all downloading slots for your country are busy."))
                 {
                     this.objHost.send_text_to_listbox("We are sorry, but all downloading slots for your country are busy.", -1, this.mtab);
                     this.objHost.reload(this.mtab, 0);
                 }
-                else if (str4.Contains("Attention! You used up your limit for file downloading!"))
+                else if (page.Contains("Attention! You used up your limit for file downloading!"))
                 {
-                    num = str4.IndexOf("Attention! You used up your limit for file downloading!", StringComparison.CurrentCulture);
+                    start = page.IndexOf("Attention! You used up your limit for file downloading!", StringComparison.CurrentCulture);
                     // Skips past "try in" and then 6 more characters, so the wait value is read
                     // from just after the matched text. If "try in" is absent, IndexOf gives -1
                     // and parsing starts 6 characters into the page.
-                    num = checked(checked(str4.IndexOf("try in", num, StringComparison.CurrentCulture) + 1) + 6);
-                    num1 = str4.IndexOf("minute", num, StringComparison.CurrentCulture);
-                    if (num1 != -1)
+                    start = checked(page.IndexOf("try in", start, StringComparison.CurrentCulture) + 1 + 6);
+                    int minutes;
+                    end = page.IndexOf("minute", start, StringComparison.CurrentCulture);
+                    if (end != -1)
                     {
                         // Minute form: the text between "try in" and "minute" is parsed as a plain
                         // integer, for example "try in 45 minutes" gives 45.
-                        num1 = Conversions.ToInteger(str4.Substring(num, checked(num1 - num)).Trim());
+                        minutes = Conversions.ToInteger(page.Substring(start, checked(end - start)).Trim());
                     }
                     else
                     {
-                        num1 = str4.IndexOf("hour", num, StringComparison.CurrentCulture);
-                        string str5 = str4.Substring(num, checked(num1 - num)).Trim();
-                        char[] chrArray2 = new char[1];
-                        chrArray2[0] = ':';
-                        string[] strArrays4 = str5.Split(chrArray2);
+                        end = page.IndexOf("hour", start, StringComparison.CurrentCulture);
+                        string[] hoursMinutes = page.Substring(start, checked(end - start)).Trim().Split(':');
                         // Hour form: the text is read as "h:mm" and turned into minutes, for
                         // example "1:30 hour" gives 1*60+30 = 90. This code never checks that
                         // "hour" was found.
-                        num1 = checked(Conversions.ToInteger(strArrays4[0]) * 60 + Conversions.ToInteger(strArrays4[1]));
+                        minutes = checked(Conversions.ToInteger(hoursMinutes[0]) * 60 + Conversions.ToInteger(hoursMinutes[1]));
                     }
-                    this.objHost.send_text_to_listbox(string.Concat(Conversions.ToString(num1), " min"), 65, this.mtab);
-                    this.objHost.reconect(num1, this.mtab);
+                    this.objHost.send_text_to_listbox(string.Concat(Conversions.ToString(minutes), " min"), 65, this.mtab);
+                    this.objHost.reconect(minutes, this.mtab);
                 }
-                else if (!str4.Contains("Your IP is already downloading a file from our system."))
+                else if (!page.Contains("Your IP is already downloading a file from our system."))
                 {
-                    num = str4.IndexOf("FREE downloading", StringComparison.CurrentCulture);
-                    string str6 = "";
+                    start = page.IndexOf("FREE downloading", StringComparison.CurrentCulture);
+                    string marker = "";
                     do
                     {
                         // Walks backwards one character at a time from the "FREE downloading"
@@ -426,40 +413,40 @@ namespace deposite
                         // finds the form attribute just before it. If "FREE downloading" is
                         // missing, IndexOf gives -1 and Substring throws, which the outer catch
                         // reports as a plugin error.
-                        str6 = str4.Substring(num, 6);
-                        num = checked(num - 1);
+                        marker = page.Substring(start, 6);
+                        start = checked(start - 1);
                     }
-                    while (Operators.CompareString(str6, "action", false) != 0);
+                    while (Operators.CompareString(marker, "action", false) != 0);
                     // The form target is the text between the first pair of double quotes after
                     // "action". It is a relative path, so the fixed host prefix is added on the
                     // next line.
-                    num = checked(str4.IndexOf("\"", num, StringComparison.CurrentCulture) + 1);
-                    num1 = str4.IndexOf("\"", num, StringComparison.CurrentCulture);
-                    str1 = string.Concat("http://depositfiles.com", str4.Substring(num, checked(num1 - num)));
+                    start = checked(page.IndexOf("\"", start, StringComparison.CurrentCulture) + 1);
+                    end = page.IndexOf("\"", start, StringComparison.CurrentCulture);
+                    link = string.Concat("http://depositfiles.com", page.Substring(start, checked(end - start)));
                     webClient.Headers.Set(HttpRequestHeader.ContentType, "application/x-www-form-urlencoded");
                     // Posting "gateway_result=1" as a url-encoded form returns the waiting page.
                     // The Cookie header set above is still on this client, so the POST carries the
                     // session cookies.
-                    str4 = webClient.UploadString(str1, "gateway_result=1");
-                    num = str4.ToLower().IndexOf("download_waiter_remain", StringComparison.CurrentCulture);
-                    num = checked(str4.ToLower().IndexOf(">", num, StringComparison.CurrentCulture) + 1);
-                    num1 = str4.ToLower().IndexOf("<", num);
+                    page = webClient.UploadString(link, "gateway_result=1");
+                    start = page.ToLower().IndexOf("download_waiter_remain", StringComparison.CurrentCulture);
+                    start = checked(page.ToLower().IndexOf(">", start, StringComparison.CurrentCulture) + 1);
+                    end = page.ToLower().IndexOf("<", start);
                     // The number between the ">" after "download_waiter_remain" and the next "<"
-                    // is parsed and then left unused. Its only role is to place num1, which the
+                    // is parsed and then left unused. Its only role is to place end, which the
                     // search for the "http" link below starts from. If the text is not a plain
                     // integer, ToInteger throws and the whole attempt fails.
-                    int num2 = Conversions.ToInteger(str4.Substring(num, checked(num1 - num)).Trim());
-                    num = str4.IndexOf("http", num1, StringComparison.CurrentCulture);
-                    num1 = str4.ToLower().IndexOf("\"", num);
-                    str1 = str4.Substring(num, checked(num1 - num));
+                    int waitSeconds = Conversions.ToInteger(page.Substring(start, checked(end - start)).Trim());
+                    start = page.IndexOf("http", end, StringComparison.CurrentCulture);
+                    end = page.ToLower().IndexOf("\"", start);
+                    link = page.Substring(start, checked(end - start));
                     // The link is HTML-decoded once, for the Uri, whose last path segment is the
                     // file name, and for set_directLink.
-                    str1 = HttpUtility.HtmlDecode(str1);
-                    Uri uri = new Uri(str1);
-                    string str7 = Uri.UnescapeDataString(uri.Segments[checked((int)uri.Segments.Length - 1)]);
-                    this.objHost.set_Filename(str7, this.mtab);
-                    this.objHost.set_cookies(str, this.mtab);
-                    this.objHost.set_directLink(str1, "GET", this.mtab);
+                    link = HttpUtility.HtmlDecode(link);
+                    Uri uri = new Uri(link);
+                    string fileName = Uri.UnescapeDataString(uri.Segments[checked(uri.Segments.Length - 1)]);
+                    this.objHost.set_Filename(fileName, this.mtab);
+                    this.objHost.set_cookies(cookies, this.mtab);
+                    this.objHost.set_directLink(link, "GET", this.mtab);
                     this.objHost.start_download_directLink(2, this.mtab);
                 }
                 else
@@ -472,26 +459,20 @@ namespace deposite
                     this.objHost.reload(this.mtab, 0);
                 }
             }
-            catch (ThreadAbortException threadAbortException1)
+            catch (ThreadAbortException)
             {
-                ProjectData.SetProjectError(threadAbortException1);
-                ThreadAbortException threadAbortException = threadAbortException1;
-                ProjectData.ClearProjectError();
             }
-            catch (Exception exception3)
+            catch (Exception ex)
             {
-                ProjectData.SetProjectError(exception3);
-                Exception exception2 = exception3;
                 this.objHost.send_text_to_toolstrip("", 64, this.mtab);
-                this.objHost.send_text_to_listbox(exception2.Message.ToString(), -1, this.mtab);
+                this.objHost.send_text_to_listbox(ex.Message, -1, this.mtab);
                 // The inner exception message is also logged, because WebClient often wraps the
                 // actual network cause.
-                if (exception2.InnerException != null)
+                if (ex.InnerException != null)
                 {
-                    this.objHost.send_text_to_listbox(exception2.InnerException.Message.ToString(), -1, this.mtab);
+                    this.objHost.send_text_to_listbox(ex.InnerException.Message, -1, this.mtab);
                 }
                 this.objHost.errorInPlugin(this.mtab);
-                ProjectData.ClearProjectError();
             }
             finally
             {
@@ -542,27 +523,24 @@ namespace deposite
                 // Rebuilds the page address from the last "/" of the stored URL onward under the
                 // fixed "/en/files" path, so the English page is parsed. A URL with no "/" makes
                 // Substring(-1) throw, and that error is swallowed.
-                string str = webClient.DownloadString(string.Concat("http://depositfiles.com/en/files", this.murl.Substring(this.murl.LastIndexOf("/", StringComparison.CurrentCulture))));
-                int num = str.IndexOf("File name:", StringComparison.CurrentCulture);
+                string page = webClient.DownloadString(string.Concat("http://depositfiles.com/en/files", this.murl.Substring(this.murl.LastIndexOf("/", StringComparison.CurrentCulture))));
+                int start = page.IndexOf("File name:", StringComparison.CurrentCulture);
                 // The file name is the first double-quoted value after "File name:". The size is
                 // the text between the next ">" and "<" after "File size:".
-                num = checked(str.IndexOf("\"", num, StringComparison.CurrentCulture) + 1);
-                int num1 = str.IndexOf("\"", num, StringComparison.CurrentCulture);
-                string str1 = str.Substring(num, checked(num1 - num));
-                str1 = Uri.UnescapeDataString(HttpUtility.HtmlDecode(str1)).Trim();
-                this.objHost.set_Filename(str1, this.mtab);
-                num = str.IndexOf("File size:", StringComparison.CurrentCulture);
-                num = checked(str.IndexOf(">", num, StringComparison.CurrentCulture) + 1);
-                num1 = str.IndexOf("<", num, StringComparison.CurrentCulture);
-                string str2 = str.Substring(num, checked(num1 - num)).Trim();
-                str2 = HttpUtility.HtmlDecode(str2);
-                this.objHost.set_velkostSubora(str2, this.mtab);
+                start = checked(page.IndexOf("\"", start, StringComparison.CurrentCulture) + 1);
+                int end = page.IndexOf("\"", start, StringComparison.CurrentCulture);
+                string fileName = page.Substring(start, checked(end - start));
+                fileName = Uri.UnescapeDataString(HttpUtility.HtmlDecode(fileName)).Trim();
+                this.objHost.set_Filename(fileName, this.mtab);
+                start = page.IndexOf("File size:", StringComparison.CurrentCulture);
+                start = checked(page.IndexOf(">", start, StringComparison.CurrentCulture) + 1);
+                end = page.IndexOf("<", start, StringComparison.CurrentCulture);
+                string size = page.Substring(start, checked(end - start)).Trim();
+                size = HttpUtility.HtmlDecode(size);
+                this.objHost.set_velkostSubora(size, this.mtab);
             }
-            catch (Exception exception)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(exception);
-                Exception exception1 = exception;
-                ProjectData.ClearProjectError();
             }
             finally
             {
