@@ -331,7 +331,7 @@ Public Class uploaded : Implements Interfaces.Iplugin
         webget.Headers.Set(HttpRequestHeader.AcceptLanguage, "en-us;q=0.5,en;q=0.3")
         ' A WebProxy with no address sends requests directly, so when neither proxy option is on,
         ' the system default proxy is not used either.
-        Dim str2 As WebProxy = New WebProxy
+        Dim proxy As WebProxy = New WebProxy
 
         Try
         ' The proxy list takes precedence; the single configured proxy is used only when the list
@@ -350,34 +350,34 @@ Public Class uploaded : Implements Interfaces.Iplugin
                 strproxy = proxystring.Split("@"c)
                 creds = strproxy(0).Split(":"c)
                 strproxy = strproxy(1).Split(":"c)
-                str2 = New WebProxy(strproxy(0), CInt(strproxy(1)))
-                str2.Credentials = New NetworkCredential(creds(0), creds(1))
+                proxy = New WebProxy(strproxy(0), CInt(strproxy(1)))
+                proxy.Credentials = New NetworkCredential(creds(0), creds(1))
             Else
                 ' Without @, "host:8080" yields creds(0) = "host" and creds(1) = "8080", and the
                 ' proxy falls back to the process's default credentials.
                 creds = proxystring.Split(":"c)
-                str2 = New WebProxy(creds(0), CInt(creds(1)))
-                str2.UseDefaultCredentials = True
+                proxy = New WebProxy(creds(0), CInt(creds(1)))
+                proxy.UseDefaultCredentials = True
             End If
 
 
-            objHost.send_text_to_listbox("proxy: " & str2.Address.Host & " : " & str2.Address.Port, -1, mtab)
+            objHost.send_text_to_listbox("proxy: " & proxy.Address.Host & " : " & proxy.Address.Port, -1, mtab)
         ElseIf mproxy Then
 
-            str2 = New WebProxy(mproxy_url, mproxy_port)
+            proxy = New WebProxy(mproxy_url, mproxy_port)
 
             ' In VB an unset (Nothing) name also compares equal to "", so a never-set proxy user
             ' also gets default credentials rather than an empty NetworkCredential.
             If mproxy_meno <> "" Then
-                str2.Credentials = New NetworkCredential(mproxy_meno, mproxy_heslo)
+                proxy.Credentials = New NetworkCredential(mproxy_meno, mproxy_heslo)
             Else
-                str2.UseDefaultCredentials = True
+                proxy.UseDefaultCredentials = True
             End If
 
             objHost.send_text_to_listbox("proxy: " & mproxy_url & " : " & CStr(mproxy_port), -1, mtab)
 
         End If
-        webget.Proxy = str2
+        webget.Proxy = proxy
 
 
             ' Goes through the url property, which returns murl, so the host must set url before

@@ -557,14 +557,14 @@ namespace deposite
         {
             if (o is string)
             {
-                string str = o.ToString();
-                if (str.ToLower().Contains("sorry, the free service is at full capacity"))
+                string message = o.ToString();
+                if (message.ToLower().Contains("sorry, the free service is at full capacity"))
                 {
                     this.objHost.send_text_to_toolstrip("sorry, the free service is at full capacity", -1, this.mtab);
                     this.objHost.reload(this.mtab, 0);
                     return true;
                 }
-                if (str.ToLower().Contains("you are already downloading a file!"))
+                if (message.ToLower().Contains("you are already downloading a file!"))
                 {
                     this.objHost.send_text_to_toolstrip("You are already downloading a file!", -1, this.mtab);
                     if (this.mproxy_list)

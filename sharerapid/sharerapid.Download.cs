@@ -134,34 +134,30 @@ namespace sharerapid
                 // download still goes ahead.
                 try
                 {
-                    var kredit = default(float);
-                    var jednotka = default(string);
                     pos1 = tmp.ToLower().IndexOf("kredit:");
                     pos1 = tmp.ToLower().IndexOf("<td>", pos1) + 4;
                     pos2 = tmp.ToLower().IndexOf(" ", pos1);
                     // The page writes a decimal dot. Example: "12.5" parses as 12.5.
-                    kredit = Convert.ToSingle(tmp.Substring(pos1, pos2 - pos1).Trim(), CultureInfo.InvariantCulture);
+                    float kredit = Convert.ToSingle(tmp.Substring(pos1, pos2 - pos1).Trim(), CultureInfo.InvariantCulture);
 
                     pos1 = pos2 + 1;
                     pos2 = tmp.ToLower().IndexOf(" ", pos1);
-                    jednotka = tmp.Substring(pos1, pos2 - pos1).Trim();
+                    string jednotka = tmp.Substring(pos1, pos2 - pos1).Trim();
 
                     objHost.send_text_to_listbox("Kredit: " + kredit.ToString() + " " + jednotka, -1, mtab);
 
-                    float hours = default(float);
-                    var jednotka_traffic = default(string);
                     // The search starts after the credit fields so it does not match an earlier
                     // "hodiny".
                     pos1 = tmp.ToLower().IndexOf("hodiny", pos2);
                     pos1 = tmp.ToLower().IndexOf("<td>", pos1) + 4;
                     pos2 = tmp.ToLower().IndexOf(" ", pos1);
-                    hours = Convert.ToSingle(tmp.Substring(pos1, pos2 - pos1).Trim(), CultureInfo.InvariantCulture);
+                    float hours = Convert.ToSingle(tmp.Substring(pos1, pos2 - pos1).Trim(), CultureInfo.InvariantCulture);
 
                     // Not advanced past the space. The unit is taken up to </td> and the leading
                     // space is trimmed.
                     pos1 = pos2;
                     pos2 = tmp.ToLower().IndexOf("</td>", pos1);
-                    jednotka_traffic = tmp.Substring(pos1, pos2 - pos1).Trim();
+                    string jednotka_traffic = tmp.Substring(pos1, pos2 - pos1).Trim();
 
                     objHost.send_text_to_listbox("Do další hodiny můžete stáhnout ještě: " + hours.ToString() + " " + jednotka_traffic, -1, mtab);
                 }
